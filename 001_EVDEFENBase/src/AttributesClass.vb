@@ -85,3 +85,12 @@ Public NotInheritable Class ReturnValueAttribute
 		End Get
 	End Property
 End Class
+
+''' <exclude/>
+''' <summary>
+'''  What a DescriptionAttribute describes, passed as its level.
+''' </summary>
+Public Enum DescriptionTarget
+	ClassTarget
+	MethodTarget
+End Enum

@@ -62,11 +62,23 @@ Public Class clsKeyRing
   End Function
 
   Public Function GetDataFromKey(ByVal key As Guid) As String
-
+    If (Keys.ContainsValue(key)) Then
+      Return CType(Database.Item(key), String)
+    Else
+      Return Nothing
+    End If
   End Function
 
   Public Function GetKeyFromData(ByVal data As String) As Guid
-
+    If (Not Database.ContainsValue(data)) Then
+      Dim key As Guid
+      Do
+        key = Guid.NewGuid()
+      Loop While Database.ContainsKey(key)
+      Database.Add(key, data)
+      Keys.Add(data, key)
+    End If
+    Return CType(Keys.Item(data), Guid)
   End Function
 
 

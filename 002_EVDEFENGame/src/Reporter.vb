@@ -222,8 +222,8 @@ Public Module Reporter
         Try
             'Get the application data folder
             Dim filePath As String = Application.LocalUserAppDataPath
-            filePath = filePath.Substring(0, filePath.LastIndexOf("\"c)) 'The backslash surrounded by application.productname
-            filePath = filePath.Substring(0, filePath.LastIndexOf("\"c) + 1)
+            filePath = filePath.Substring(0, filePath.LastIndexOf(Path.DirectorySeparatorChar)) 'The backslash surrounded by application.productname
+            filePath = filePath.Substring(0, filePath.LastIndexOf(Path.DirectorySeparatorChar) + 1)
             filePath += "PelraLin Client\" 'The application folder of the launcher
 
             Dim name As String = filePath + "gui.prefs"
@@ -285,8 +285,8 @@ Public Module Reporter
     Private Function GetGuidc() As String
         'Get the application data folder
         Dim filePath As String = Application.LocalUserAppDataPath
-        filePath = filePath.Substring(0, filePath.LastIndexOf("\"c)) 'The backslash surrounded by application.productname
-        filePath = filePath.Substring(0, filePath.LastIndexOf("\"c) + 1)
+        filePath = filePath.Substring(0, filePath.LastIndexOf(Path.DirectorySeparatorChar)) 'The backslash surrounded by application.productname
+        filePath = filePath.Substring(0, filePath.LastIndexOf(Path.DirectorySeparatorChar) + 1)
         filePath += "PelraLin Client\" 'The application folder of the launcher
 
         Dim name As String = filePath + "comm.prefs"

@@ -111,8 +111,8 @@ Public Sub Start(<Description(1, "Specifies the size of the Recieving Queue in b
     Private Sub InitTGGame(ByVal sender As Object, ByVal e As EventArgs)
         Dim expe As MemClass.ExpectedErrorTypes
         mSender = SharedMemClass.MakeSender(mServerQ, expe)
-        If mSender Is Nothing Or expe <> MemClass.ExpectedErrorTypes.NoError Then
-            If expe = MemClass.ExpectedErrorTypes.TargetListenerShutdown Then
+        If mSender Is Nothing Or expe <> MemClass.ExpectedErrorTypes.None Then
+            If expe = MemClass.ExpectedErrorTypes.CannotCreateSenderBecauseTargetListenerIsDead Then
                 mSender = Nothing
             Else
                 Throw New TGException( _
@@ -134,7 +134,7 @@ Public Sub Start(<Description(1, "Specifies the size of the Recieving Queue in b
         End If
         mListenerName = clientAppAddress
         mListener = SharedMemClass.MakeListener(mGameQSize, clientAppAddress, expe)
-        If mListener Is Nothing Or expe <> MemClass.ExpectedErrorTypes.NoError Then
+        If mListener Is Nothing Or expe <> MemClass.ExpectedErrorTypes.None Then
             Throw New TGException( _
             "TGGameClass.vb: InitTGGame(): mListener (" & clientAppAddress & ")could not be created. ExpectedError=" & expe.ToString)
         End If
@@ -142,7 +142,7 @@ Public Sub Start(<Description(1, "Specifies the size of the Recieving Queue in b
         Debug.WriteLine(clientAppAddress & " - Listener Started")
         mConnected = False
         TGWriteLine("InitTGGame(): mConnected = False")
-        updateMsg = New TGMsgClass(TGMsgClass.TGClientMsgs.ConnectGameClientToGameDaemon)
+        updateMsg = New TGMsgClass(TGMsgClass.TGClientMsgs.GameMsg)
         updateMsg.Add("GroupGUID", mGroupGUID)
         updateMsg.Add("ClientAppAddress", clientAppAddress)
         If Not mSender.Send(updateMsg.Hash) Then
@@ -325,7 +325,7 @@ Boolean
                     If Not sbool Then
                         Dim err As MemClass.ExpectedErrorTypes = mSender.LastError
                         Select Case err
-                            Case MemClass.ExpectedErrorTypes.TargetListenerShutdown
+                            Case MemClass.ExpectedErrorTypes.CannotCreateSenderBecauseTargetListenerIsDead
                                 mTGGameSendErr = TGGameSendError.SendFail_CannotCreateSenderBecauseTargetListenerIsDead
                             Case MemClass.ExpectedErrorTypes.ConnectToAnExistingOwnerMutexFailed
                                 mTGGameSendErr = TGGameSendError.SendFail_ConnectToAnExistingOwnerMutexFailed
@@ -337,7 +337,7 @@ Boolean
                                 mTGGameSendErr = TGGameSendError.SendFail_InsufficientFreeMemoryForOperation
                             Case MemClass.ExpectedErrorTypes.InsufficientUsedMemoryForOperation
                                 mTGGameSendErr = TGGameSendError.SendFail_InsufficientUsedMemoryForOperation
-                            Case MemClass.ExpectedErrorTypes.NoError
+                            Case MemClass.ExpectedErrorTypes.None
                                 mTGGameSendErr = TGGameSendError.NoError
                             Case MemClass.ExpectedErrorTypes.NotCorrectlyInitialized
                                 mTGGameSendErr = TGGameSendError.SendFail_NotCorrectlyInitialized

@@ -98,9 +98,9 @@ Public Class MemClass
         If waitResult = WAIT_TIMEOUT Then 'Failed, none owner of mutex still holds it after 1 second
           Exit Sub
         ElseIf waitResult <> 0 Then
-          If waitResult = WAIT_ABANDONED Then
+          If waitResult = WAIT_ABANDONED_0 Then
             waitResult = NativeMethods.WaitForSingleObject(mDataMutex, 1000) 'Need to wait for mm as well (The mm is  a reflection of the mutex being released)
-            If waitResult = WAIT_ABANDONED Or waitResult = WAIT_TIMEOUT Or waitResult = WAIT_FAILED Then
+            If waitResult = WAIT_ABANDONED_0 Or waitResult = WAIT_TIMEOUT Or waitResult = WAIT_FAILED Then
               Exit Sub
             End If
           ElseIf waitResult = WAIT_FAILED Then
@@ -245,7 +245,7 @@ Public Class MemClass
           Exit Sub
         End If
       End If
-      If waitResult = WAIT_ABANDONED Then
+      If waitResult = WAIT_ABANDONED_0 Then
         Exit Sub
       End If
       lock_depth += 1
@@ -366,7 +366,7 @@ Public Class MemClass
       'OK, the listener is still alive
       bytesWritten = CheckBounds(offset, bytesToWrite)
       System.Runtime.InteropServices.Marshal.Copy(buffer, bufferOffset, New IntPtr(mp.ToInt64 + offset), bytesWritten)
-    ElseIf waitResult = WAIT_ABANDONED Or waitResult = WAIT_OBJECT_0 Then
+    ElseIf waitResult = WAIT_ABANDONED_0 Or waitResult = WAIT_OBJECT_0 Then
       Dispose()
       bytesWritten = 0
     Else
@@ -406,7 +406,7 @@ Public Class MemClass
     Dim waitResult As Integer = NativeMethods.WaitForSingleObject(mDataMutex, 1000)
     If waitResult = WAIT_TIMEOUT Then
       Return False 'Want to abort, this can happen when managed and scxslib dll threads call shared mems at the same time
-    ElseIf waitResult = WAIT_ABANDONED Then
+    ElseIf waitResult = WAIT_ABANDONED_0 Then
       Return False 'Want to abort,This can happen when the owning app closes the shared mem, as we have no way of checking if the mem has been closed if this thread swaps after the shared mem is closed (although I don't check for an owned mem here).
     End If
     lock_depth += 1

@@ -30,7 +30,7 @@ Namespace SharedMemory
         End Function
 
         Public Shared Function IsListenerExist(ByVal name As String) As Boolean
-            Return MemClass.IsQueueExist(name)
+            Return MemClass.MemNameInUse(name)
         End Function
 
         Public ReadOnly Property LastError() As MemClass.ExpectedErrorTypes
@@ -91,7 +91,7 @@ Namespace SharedMemory
             res.Position = 0
             data = CType(bFormatter.Deserialize(res), Hashtable)
 
-            Dim ret As Boolean = UsedMemory > 0
+            Dim ret As Boolean = GetUsedSpace() > 0
             UnLock()
             Return ret
         End Function
@@ -114,7 +114,7 @@ Namespace SharedMemory
             If Write(tmp, tmp.Length) = False Then
                 UnLock()
                 If ExpectedError = MemClass.ExpectedErrorTypes.InsufficientFreeMemoryForOperation Then
-                    Purge()
+                    XMitDataEvent()
                     Return False
                 ElseIf ExpectedError = MemClass.ExpectedErrorTypes.Disposed Then
                     Return False
@@ -123,7 +123,7 @@ Namespace SharedMemory
                 End If
             End If
             UnLock()
-            Purge()
+            XMitDataEvent()
             hashStream.Close()
 
             Return True
