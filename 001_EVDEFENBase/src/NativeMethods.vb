@@ -133,7 +133,7 @@ Public Class NativeMethods
         s = Application.LocalUserAppDataPath
 
         'Strip off the extra subdir that Window sticks in there for us if we are using the running folder
-        s = s.Substring(0, s.LastIndexOf("\"c) + 1)
+        s = s.Substring(0, s.LastIndexOf(Path.DirectorySeparatorChar) + 1)
 
         Return s
     End Function

@@ -48,6 +48,11 @@ Public Interface INodeServer
    Sub Dispose()
 
    ''' <summary>
+   ''' Raised with each status line the server logs.
+   ''' </summary>
+   Event StatusMsgEvent As StatusMsgEventEventHandler
+
+   ''' <summary>
    ''' TGNodeServer.StatusMsgEvent is declared with this nested delegate type.
    ''' </summary>
    Delegate Sub StatusMsgEventEventHandler(ByVal sender As Object, ByVal e As StatusMsgEventArgs)

@@ -43,7 +43,7 @@ Public NotInheritable Class Log
 
                 ' The day is fixed here when Name is set. A log left open past midnight keeps
                 ' writing into this folder until Name is set again.
-                MkDir(logFolderName & "\" & DateString)
+                MkDir(logFolderName & IO.Path.DirectorySeparatorChar & DateString)
 
 
             Catch e As IO.IOException

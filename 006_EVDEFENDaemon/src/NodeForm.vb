@@ -67,7 +67,7 @@ Public Class NodeForm
     Protected Overridable Sub FormMainLoad(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
         AddHandler NodeServer.StatusMsgEvent, AddressOf InformUser
-        NodeServer.Startup()
+        NodeServer.Startup(Command())
 
     End Sub
 
@@ -95,18 +95,18 @@ Public Class NodeForm
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentUICulture
         Dim Color As Base.RtfClass.RtfColor
         If Strings.Left(e.Message, 10) = "Exception:" Then
-            Color = Base.RtfClass.RtfColor.Red
+            Color = Base.RtfClass.RtfColor.DarkRed
         Else
             Select Case Strings.Left(e.Message, 5)
                 Case "JOIN:"
-                    Color = Base.RtfClass.RtfColor.Green
+                    Color = Base.RtfClass.RtfColor.DarkGreen
                     ' The user name is the text after the five-character prefix, trimmed:
                     ' "JOIN: bob" adds "bob". The timestamp is appended afterwards, so the
                     ' list holds the bare name.
                     If Not ListUsers Is Nothing Then ListUsers.Items.Add(CType(Trim(Strings.Right(e.Message, Len(e.Message) - 5)), Object))
                     e.Message += " on " & Now.ToString(culture)
                 Case "DROP:"
-                    Color = Base.RtfClass.RtfColor.Red
+                    Color = Base.RtfClass.RtfColor.DarkRed
                     Dim str As String = Trim(Strings.Right(e.Message, Len(e.Message) - 5))
                     ' Only the first matching entry is removed, and a name not in the list is
                     ' ignored. Matching is exact, so it must equal the trimmed JOIN text.
@@ -122,14 +122,14 @@ Public Class NodeForm
                     InformUser(Replace(e.Message, "TCP :", ""))
                     Exit Sub
                 Case "MSMQ:"
-                    Color = Base.RtfClass.RtfColor.Purple
+                    Color = Base.RtfClass.RtfColor.DarkMagenta
                     InformUser(Replace(e.Message, "MSMQ:", ""))
                     Exit Sub
                 ' The five-character match takes any text starting with ERROR, but only the
                 ' exact "ERROR: " is stripped, so "ERROR:5" keeps its prefix. CACHE and
                 ' "CACHE:" work the same way.
                 Case "ERROR"
-                    Color = Base.RtfClass.RtfColor.Red
+                    Color = Base.RtfClass.RtfColor.DarkRed
                     e.Message = Replace(e.Message, "ERROR: ", "") ' Error Code - evily short to avoid the decimal
                 Case "MISC:" ' Misc Code
                     Color = Base.RtfClass.RtfColor.DarkGreen
@@ -138,13 +138,13 @@ Public Class NodeForm
                     Color = Base.RtfClass.RtfColor.DarkGreen
                     e.Message = Replace(e.Message, "LOCK:", "") ' Locking Code
                 Case "CACHE" ' Caching
-                    Color = Base.RtfClass.RtfColor.Green
+                    Color = Base.RtfClass.RtfColor.DarkGreen
                     e.Message = Replace(e.Message, "CACHE:", "")
                 Case Else
                     Color = Base.RtfClass.RtfColor.Black
             End Select
         End If
-        RichThing.PrependToRtf(e.Message & vbCrLf, Color, Base.RtfClass.RtfFont.Courier)
+        RichThing.PrependToRtf(e.Message & vbCrLf, Color, Base.RtfClass.RtfFont.CourierNew)
 
         SyncLock TextBoxActions
             TextBoxActions.Rtf = RichThing.RtfString
@@ -170,12 +170,12 @@ Public Class NodeForm
         ' order.
         For Counter = Dimmed To 0 Step -1 'This cycles through each array line in reverse order
 
-            Color = Base.RtfClass.RtfColor.Purple
+            Color = Base.RtfClass.RtfColor.DarkMagenta
             If InStr(ArrayDelimited(Counter), "MsgType = ") > 0 Then Color = Base.RtfClass.RtfColor.Blue
             If InStr(ArrayDelimited(Counter), "SubType = ") > 0 Then Color = Base.RtfClass.RtfColor.Blue
             If ArrayDelimited(Counter) = vbLf Then ArrayDelimited(Counter) = ""
-            If Color <> Base.RtfClass.RtfColor.Purple Then
-                RichMessage.PrependToRtf(ArrayDelimited(Counter) & vbCrLf, Color, Base.RtfClass.RtfFont.Courier)
+            If Color <> Base.RtfClass.RtfColor.DarkMagenta Then
+                RichMessage.PrependToRtf(ArrayDelimited(Counter) & vbCrLf, Color, Base.RtfClass.RtfFont.CourierNew)
                 ArrayDelimited(Counter) = ""
             End If
 
@@ -183,25 +183,25 @@ Public Class NodeForm
         For Counter = Dimmed To 0 Step -1 'This cycles through each array line in reverse order
 
             ' I will define some other formatting strings
-            Color = Base.RtfClass.RtfColor.Purple
-            If InStr(ArrayDelimited(Counter), "Client <== S") > 0 Then Color = Base.RtfClass.RtfColor.Green
-            If InStr(ArrayDelimited(Counter), "CommQ <== S") > 0 Then Color = Base.RtfClass.RtfColor.Green
-            If InStr(ArrayDelimited(Counter), "AuthQ <== S") > 0 Then Color = Base.RtfClass.RtfColor.Green
-            If InStr(ArrayDelimited(Counter), "GameQ <== S") > 0 Then Color = Base.RtfClass.RtfColor.Green
-            If InStr(ArrayDelimited(Counter), "BeatQ <== S") > 0 Then Color = Base.RtfClass.RtfColor.Green
-            If InStr(ArrayDelimited(Counter), "Client --> S") > 0 Then Color = Base.RtfClass.RtfColor.Red
-            If InStr(ArrayDelimited(Counter), "CommQ --> S") > 0 Then Color = Base.RtfClass.RtfColor.Red
-            If InStr(ArrayDelimited(Counter), "AuthQ --> S") > 0 Then Color = Base.RtfClass.RtfColor.Red
-            If InStr(ArrayDelimited(Counter), "GameQ --> S") > 0 Then Color = Base.RtfClass.RtfColor.Red
-            If InStr(ArrayDelimited(Counter), "BeatQ --> S") > 0 Then Color = Base.RtfClass.RtfColor.Red
+            Color = Base.RtfClass.RtfColor.DarkMagenta
+            If InStr(ArrayDelimited(Counter), "Client <== S") > 0 Then Color = Base.RtfClass.RtfColor.DarkGreen
+            If InStr(ArrayDelimited(Counter), "CommQ <== S") > 0 Then Color = Base.RtfClass.RtfColor.DarkGreen
+            If InStr(ArrayDelimited(Counter), "AuthQ <== S") > 0 Then Color = Base.RtfClass.RtfColor.DarkGreen
+            If InStr(ArrayDelimited(Counter), "GameQ <== S") > 0 Then Color = Base.RtfClass.RtfColor.DarkGreen
+            If InStr(ArrayDelimited(Counter), "BeatQ <== S") > 0 Then Color = Base.RtfClass.RtfColor.DarkGreen
+            If InStr(ArrayDelimited(Counter), "Client --> S") > 0 Then Color = Base.RtfClass.RtfColor.DarkRed
+            If InStr(ArrayDelimited(Counter), "CommQ --> S") > 0 Then Color = Base.RtfClass.RtfColor.DarkRed
+            If InStr(ArrayDelimited(Counter), "AuthQ --> S") > 0 Then Color = Base.RtfClass.RtfColor.DarkRed
+            If InStr(ArrayDelimited(Counter), "GameQ --> S") > 0 Then Color = Base.RtfClass.RtfColor.DarkRed
+            If InStr(ArrayDelimited(Counter), "BeatQ --> S") > 0 Then Color = Base.RtfClass.RtfColor.DarkRed
             If InStr(ArrayDelimited(Counter), "SN = ") > 0 Then Color = Base.RtfClass.RtfColor.Gray
             If InStr(ArrayDelimited(Counter), "AAEAAAD") > 0 Then Color = Base.RtfClass.RtfColor.Gray
-            If Len(ArrayDelimited(Counter)) > 0 Then RichMessage.PrependToRtf(ArrayDelimited(Counter) & vbCrLf, Color, Base.RtfClass.RtfFont.Courier)
+            If Len(ArrayDelimited(Counter)) > 0 Then RichMessage.PrependToRtf(ArrayDelimited(Counter) & vbCrLf, Color, Base.RtfClass.RtfFont.CourierNew)
 
         Next Counter
         ' Prepends a blank separator above this message. Its colour is whatever the last line
         ' got, which does not show.
-        RichMessage.PrependToRtf(vbCrLf, Color, Base.RtfClass.RtfFont.Courier)
+        RichMessage.PrependToRtf(vbCrLf, Color, Base.RtfClass.RtfFont.CourierNew)
 
         SyncLock TextBoxMessage
             TextBoxMessage.Rtf = RichMessage.RtfString

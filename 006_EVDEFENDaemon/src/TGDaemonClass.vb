@@ -22,7 +22,7 @@ Partial Public Class TGDaemonClass
     <Description(0, "A DataBlock from a player has arrived.")> _
     Public Event PlayerDataEvent As PlayerDataEventHandler
     <Description(0, "Group is dead or stalled, daemon should clean up any related resources.")> _
-    Public Event DeadGroupEvent As NewGroupEventHandler
+    Public Event DeadGroupEvent As DeadGroupEventHandler
     <Description(0, "An error has occurred which we want to post back to the GameDaemon. This can in-turn cause a diagnostic message to be sent to the DaemonHarness.")> _
     Public Event PostErrorEvent As PostErrorEventHandler
     <Description(0, "A new group has attached to our game server.")> _
@@ -46,16 +46,9 @@ Partial Public Class TGDaemonClass
     Private internalMessageQueue As New Hashtable()
     ' Timer that allows us to fake the server network latencies when connecting via a custom TestHarness.
     Private internalFakeServerTimer As System.Threading.Timer
-    Private internalMillisecondsLatency As Integer
 
     Private internalKeys As New ArrayList()
-    ' Number of computer players to simulate.
-    Private internalNumPlayers As Integer
-    ' This Machine
-    Private MyServerInfo As ServerInfo
 
-    ' Timer that allows us to manage our heartbeat.
-    Private MyTimer As System.Threading.Timer
     ' Private variables to handle Messageing
     Private ClientToPlayerGuid As New Hashtable()
     Private PlayerGuidToSender As New Hashtable()
@@ -80,7 +73,7 @@ Partial Public Class TGDaemonClass
     <Description(0, "Returns a boolean indicating whether the Daemon Harness is in test mode or not.")> _
     Public ReadOnly Property IsTestHarnessMode() As Boolean
         Get
-            Return TestHarnessMode
+            Return mIsTestHarnessMode
         End Get
     End Property
 
@@ -103,7 +96,7 @@ Partial Public Class TGDaemonClass
     ''' <summary>The Game Server name.</summary>
     Protected Overrides ReadOnly Property FileName() As String
         Get
-            Return internalFileName
+            Return ChannelName
         End Get
     End Property
 
@@ -171,7 +164,7 @@ Partial Public Class TGDaemonClass
             ' The shared memory segment is roughly the size of the largest data message
             ' you expect to send.
             MySharedRecvQ = SharedMemClass.MakeListener(4096, "TestHarnessSvrQ", lastErr)
-            If (MySharedRecvQ Is Nothing) OrElse (lastErr <> MemClass.ExpectedErrorTypes.NoError) Then
+            If (MySharedRecvQ Is Nothing) OrElse (lastErr <> MemClass.ExpectedErrorTypes.None) Then
                 Throw New TGException(FileName & ": StartDaemonQTestListener Exception Could not create Listener. LastErr=" & lastErr.ToString())
             Else
                 AddHandler MySharedRecvQ.DataReceived, _
@@ -180,6 +173,18 @@ Partial Public Class TGDaemonClass
             End If
         End If
     End Sub
+
+    ''' <summary>Starts the server for a channel: loads the channel's configuration and, in test-harness mode, listens for game clients on "TestHarnessSvrQ".</summary>
+    <Description(0, "Starts the server for the given channel.")> _
+    Public Overrides Function Startup(ByVal startParameters As String) As Boolean
+        ChannelName = startParameters
+        MyBase.Startup(startParameters)
+        LoadConfiguration()
+        If IsTestHarnessMode Then
+            StartDaemonQTestListener()
+        End If
+        Return True
+    End Function
 
     ''' <summary>Properly closes down the server connections, disposing of resources as necessary.</summary>
     <Description(0, "Properly closes down the server connections, disposing of resources as necessary.")> _
@@ -209,7 +214,7 @@ Partial Public Class TGDaemonClass
                 '  called, we won't get a memory leak. We won't get invoked
                 '  by MyBeatQ any more, but this object won't get cleaned up
                 '  either.
-                RemoveHandler MyQ.MsgReceivedEvent, New NodeConnection.MsgReceivedEventHandler(AddressOf OnTGBeatMsg)
+                RemoveHandler MyBeatQ.MsgReceivedEvent, New NodeConnection.MsgReceivedEventHandler(AddressOf OnTGBeatMsg)
                 MyBeatQ.Disconnect()
             End If
             If (Not MyQ Is Nothing) Then
@@ -227,41 +232,6 @@ Partial Public Class TGDaemonClass
             End If
         End If
 
-    End Sub
-
-    ''' <summary>Loads application settings from the settings.config xml configuration file.</summary>
-    ''' <remarks>Throws TGException</remarks>
-    <Description(1, "Loads application settings from the settings.config xml configuration file.")> _
-    Protected Overrides Sub LoadConfiguration()
-        ' set us up the server (this machine)
-        Dim mh As String = System.Net.Dns.GetHostName()
-        Dim IPHE As System.Net.IPHostEntry = System.Net.Dns.Resolve(mh)
-        Dim thisIP As String = IPHE.AddressList(0).ToString
-        MyServerInfo = New ServerInfo(thisIP, mh, ServerInfo.ServerType.GameServer, New Hashtable(), New Hashtable(), 0, internalFileName)
-
-        Dim rpaths As String = NativeMethods.GetLocalUserProfilePath() & internalFileName & ".ini"
-        Dim fi As New FileInfo(rpaths)
-        If Not fi.Exists Then
-            rpaths = Application.StartupPath & "\" & internalFileName & ".ini"
-        End If
-
-        Dim sVal As String
-        Dim tNumPlayers As String
-        NativeMethods.GetPrivateProfileString("", "NumPlayers", CType(CInt("-1"), String), tNumPlayers, rpaths)
-        internalNumPlayers = Integer.Parse(tNumPlayers, TGCultureInfo.NumberFormat)
-
-        NativeMethods.GetPrivateProfileString("", "MilliSecsLatency", CType(CInt("0"), String), sVal, rpaths)
-        internalMillisecondsLatency = Integer.Parse(sVal, TGCultureInfo.NumberFormat)
-
-        NativeMethods.GetPrivateProfileString("", "QueueServer", mh, BeatServer, rpaths)
-
-        NativeMethods.GetPrivateProfileString("", "Logging", CType(True, String), IsLogging, rpaths)
-
-        TGWriteLine(FileName & ": Loaded '" & rpaths & "' ")
-
-        If internalNumPlayers >= 0 Then
-            TestHarnessMode = True
-        End If
     End Sub
 
     ''' <summary>Saves application settings to the settings.config xml configuration file.</summary>
@@ -301,7 +271,7 @@ Partial Public Class TGDaemonClass
                 ' Ideally your processing would have been done to process this message in
                 '  a different thread and return it in rMsg to help unload the recevier
                 '  thread, but technically our message is already in a different thread.
-                Dim tMsgTime As DateTime = Now.AddMilliseconds(internalMillisecondsLatency)
+                Dim tMsgTime As DateTime = Now.AddMilliseconds(mSimulatedMqDelay)
                 Dim key As Long = tMsgTime.Ticks
                 SyncLock internalMessageQueue
                     If internalMessageQueue.Count > 0 Then
@@ -344,8 +314,8 @@ Partial Public Class TGDaemonClass
                     ' Messages being sent to the Daemon Harness across the network are
                     '  also marked as GameMsg type.
                     MessageHandlerGame(lMsg)
-                Case TGMsgClass.TGClientMsgs.SupervisoryMsg
-                    MessageHandlerSupervisory(lMsg)
+                Case TGMsgClass.TGClientMsgs.QComm
+                    MessageHandlerQComm(lMsg)
             End Select
 
         Catch ex As Exception
@@ -368,7 +338,7 @@ Partial Public Class TGDaemonClass
             Dim msg As TGMsgClass = e.Msg
             TGWriteLine(FileName & ": MSMQ: BeatQ --> S [" & Len(msg.GetStringFromMsg()) & "]" & Environment.NewLine & msg.Dump() & Environment.NewLine)
             Select Case msg.Type
-                Case TGMsgClass.TGClientMsgs.HeartbeatMsg
+                Case TGMsgClass.TGClientMsgs.Heartbeat
                     MessageHandlerHeartbeat(msg)
                 Case Else
                     LogMessage(internalFileName & ": Unhandled TGMsg type ' " & msg.Type.ToString & "' received via MSMQ!")
@@ -410,7 +380,7 @@ Partial Public Class TGDaemonClass
         lMsg = New TGMsgClass(TGMsgClass.TGClientMsgs.GameMsg)
 
         With lMsg
-            .Add("SubType", TGMsgClass.GameMsgSubtype.CustomDataBlock)
+            .Add("SubType", TGMsgClass.GameMsgSubtype.Game)
             .Add("Data", sBytes)
             .Add("GUIDp", tPlayer.Id)
 
@@ -450,7 +420,7 @@ Partial Public Class TGDaemonClass
         lMsg = New TGMsgClass(TGMsgClass.TGClientMsgs.GameMsg)
 
         With lMsg
-            .Add("SubType", TGMsgClass.GameMsgSubtype.CustomDataBlock)
+            .Add("SubType", TGMsgClass.GameMsgSubtype.Game)
             .Add("Data", sBytes)
             .Add("GroupGUID", groupId)
 
@@ -570,7 +540,7 @@ Partial Public Class TGDaemonClass
             TGWriteLine(String.Concat(FileName, ": Sending GameDaemon store data request to comm server."))
             ' Create and send database request message to CommServer.
             tMsg = New TGMsgClass(TGMsgClass.TGClientMsgs.GameMsg)
-            tMsg.Add("SubType", TGMsgClass.GameMsgSubtype.StoreData)
+            tMsg.Add("SubType", TGMsgClass.GameMsgSubtype.StoreDataBlock)
             tMsg.Add("HostInfo", MyServerInfo)
             tMsg.Add("Channel", internalFileName)
             tMsg.Add("GUIDp", tPlayer.Id)
@@ -611,7 +581,7 @@ Partial Public Class TGDaemonClass
             ' send a request or a stream message directly, we have to call the
             ' GameDaemon's message receive handler directly to see the result.
             With tMsg
-                .Add("SubType", TGMsgClass.GameMsgSubtype.SendData)
+                .Add("SubType", TGMsgClass.GameMsgSubtype.CustomDataBlock)
                 .Add("HostInfo", MyServerInfo)
                 .Add("Channel", internalFileName)
                 .Add("GUIDp", tPlayer.Id)
@@ -631,7 +601,7 @@ Partial Public Class TGDaemonClass
         Else
             TGWriteLine(String.Concat(FileName, ": Sending GameDaemon retrieve data request to comm server."))
             tMsg = New TGMsgClass(TGMsgClass.TGClientMsgs.GameMsg)
-            tMsg.Add("SubType", TGMsgClass.GameMsgSubtype.RetrieveData)
+            tMsg.Add("SubType", TGMsgClass.GameMsgSubtype.RetrieveDataBlock)
             ' Create and send database request message to CommServer.
             tMsg.Add("HostInfo", MyServerInfo)
             tMsg.Add("Channel", internalFileName)
@@ -664,7 +634,7 @@ Partial Public Class TGDaemonClass
     <Description(1, "Send a 'Game Over' message to all players within a group and store game results."), Remarks("Throws TGException")> _
     Public Sub GameOverMsgToGroup(ByVal groupId As Guid)
         ' Send the Game Over message to the group.
-        Dim tMsg As New TGMsgClass(TGMsgClass.TGClientMsgs.GroupMsg)
+        Dim tMsg As New TGMsgClass(TGMsgClass.TGClientMsgs.Group)
         tMsg.Add("SubType", TGMsgClass.GroupMsgSubtype.GameOver)
         tMsg.Add("GroupGUID", groupId)
         If (Me.IsTestHarnessMode) Then
@@ -698,8 +668,8 @@ Partial Public Class TGDaemonClass
             Else
                 ' Must be a start of group message. Generate an ID for a local game group.
                 iTestHarCurGrouOff += 1
-                If (iTestHarCurGrouOff > internalNumPlayers) Then
-                    ' Start a new group - reset the number of players to internalNumPlayers
+                If (iTestHarCurGrouOff > NumPlayers) Then
+                    ' Start a new group - reset the number of players to NumPlayers
                     iTestHarCurGrouOff = 1
                 End If
 
@@ -741,7 +711,7 @@ Partial Public Class TGDaemonClass
                     ' Copy and open the sender.
                     sAppAddress = CStr(lMsg("ClientAppAddress"))
                     mySender = SharedMemClass.MakeSender(sAppAddress, lastErr)
-                    If (mySender Is Nothing) OrElse (lastErr <> MemClass.ExpectedErrorTypes.NoError) Then
+                    If (mySender Is Nothing) OrElse (lastErr <> MemClass.ExpectedErrorTypes.None) Then
                         Throw New TGException(String.Concat(FileName, ": MessageHandlerTest Exception Could not create sender object. LastErr=", lastErr.ToString()))
                     End If
                     PlayerGuidToSenderShared.Add(freePlayerId, mySender)
@@ -798,22 +768,22 @@ Partial Public Class TGDaemonClass
         localGameGroup.TotalBytes += lMsg.ToString().Length
 
         If Not lMsg.Contains("SubType") Then
-            lMsg.Add("SubType", TGMsgClass.GameMsgSubtype.CustomDataBlock)
+            lMsg.Add("SubType", TGMsgClass.GameMsgSubtype.Game)
         End If
 
         Select Case CType(lMsg.Item("SubType"), TGMsgClass.GameMsgSubtype)
 
-            Case TGMsgClass.GameMsgSubtype.StoreData ' Store the player's state (in response to a StoreData message over the CommServer.)
+            Case TGMsgClass.GameMsgSubtype.StoreDataBlock ' Store the player's state (in response to a StoreData message over the CommServer.)
                 ' Do nothing (OnStoreDataCB triggered by the CommServer on disk flush.)
                 Exit Select
-            Case TGMsgClass.GameMsgSubtype.RetrieveData    ' Retrieve the player's state (in response to a RetrieveData message over the CommServer.)
+            Case TGMsgClass.GameMsgSubtype.RetrieveDataBlock    ' Retrieve the player's state (in response to a RetrieveData message over the CommServer.)
                 ' Do nothing (SendDataCB triggered to send us the data, which triggers a 
                 ' data message back to us.)
                 Exit Select
-            Case TGMsgClass.GameMsgSubtype.GameOverData
+            Case TGMsgClass.GameMsgSubtype.GameOverResults
                 ' Do nothing.
                 Exit Select
-            Case TGMsgClass.GameMsgSubtype.SendData
+            Case TGMsgClass.GameMsgSubtype.CustomDataBlock
                 ' Data block for a player received from the data store.
                 If IsTestHarnessMode Then
                     TGWriteLine(String.Concat(FileName, ": Received GameDaemon custom data message from Test Harness."))
@@ -852,81 +822,6 @@ Partial Public Class TGDaemonClass
                     End If
                 End If
 
-        End Select
-    End Sub
-
-    ''' <summary>Processes waiting incomming messages from the gameserver via the queues.</summary>
-    ''' <param name="lMsg">A TGMsgClass encoded message. A TGException is thrown if the message is unhandled or invalid.</param>
-    ''' <remarks>Throws TGException</remarks>
-    Private Sub MessageHandlerSupervisory(ByVal lMsg As TGMsgClass)
-        ' Branch out and handle the different types of supervisory messages.
-        Select Case CType(lMsg.Item("SubType"), TGMsgClass.GroupMsgSubtype)
-
-            Case TGMsgClass.GroupMsgSubtype.NewGame
-                Try
-                    Dim newgroup As GameGroup = CType(lMsg.Item("Group"), GameGroup)
-                    GameGroups.Add(newgroup.Id, newgroup)
-                Catch exp As ArgumentNullException
-                Catch exp As NotSupportedException
-                Catch exp As ArgumentException
-                    LogMessage("Exception: " & internalFileName & " MessageHandlerQComm " & exp.Message)
-                End Try
-
-            Case TGMsgClass.GroupMsgSubtype.NewGamePlayer
-                ' Not yet implemented.
-
-            Case TGMsgClass.GroupMsgSubtype.DeadGroup
-                RaiseEvent DeadGroupEvent(Me, CType(New DeadGroupEventArgs(lMsg.Item("GroupID")), NewGroupEventArgs))
-
-            Case TGMsgClass.GroupMsgSubtype.PlayerDemoted
-                ' Not yet implemented, not necessary at this point.
-
-        End Select
-    End Sub
-
-    ''' <summary>Handles heartbeat status or ping messages.</summary>
-    ''' <param name="msg">Message object to handle.</param>
-    ''' <remarks>A TGException is thrown if the message is unhandled or invalid.</remarks>
-    Protected Overrides Sub MessageHandlerHeartbeat(ByVal msg As TGMsgClass)
-
-        ' Branch out and handle the different types of heartbeat messages.
-        Select Case msg.Item("SubType")
-
-            Case TGMsgClass.HeartbeatMsgSubtype.StartupMsg
-                StartupReplyReceived = True
-                ' Successful startup, don't resend.
-                LogMessage(String.Concat(internalFileName, " received acknowledgement of our Startup message from Heartbeat server."))
-
-            Case TGMsgClass.HeartbeatMsgSubtype.StartupQuery
-                ' Heartbeat server needs to know we're alive.
-                StartupReplyReceived = False
-
-                ' Wait for a reply.
-                Dim tMsg As New TGMsgClass(TGMsgClass.TGClientMsgs.HeartbeatMsg)
-                tMsg.Add("SubType", TGMsgClass.HeartbeatMsgSubtype.StartupMsg)
-                tMsg.Add("HostInfo", MyServerInfo)
-                LogMessage(String.Concat(internalFileName, " replying to request for a startup message from Heartbeat server."))
-                SendServerMessage(NodeConnection.ConnectionType.BeatServer, tMsg)
-
-            Case TGMsgClass.HeartbeatMsgSubtype.AckServerDown
-                ' Sent acknowledgement of the grid server is down query, ignore it.
-
-            Case TGMsgClass.HeartbeatMsgSubtype.DebugOn
-                If msg.Contains("Logging") Then
-                    IsLogging = CBool(msg.Item("Logging"))
-                End If
-                If msg.Contains("UpdateInterval") Then
-                    Dim iHBFreq As Integer = CInt(msg.Item("UpdateInterval"))
-
-                    If Not MyTimer.Change(New TimeSpan(0), New TimeSpan(0, iHBFreq, 0)) Then
-                        TGWriteLine(FileName & ": Failed to update heartbeat timer.")
-                    End If
-                End If
-
-            Case TGMsgClass.HeartbeatMsgSubtype.Shutdown
-                ' Heartbeat server is Shutting down.
-                StartupReplyReceived = False
-                LogMessage(String.Concat(internalFileName, ": Heartbeat server is shutting down."))
         End Select
     End Sub
 
@@ -975,14 +870,14 @@ Partial Public Class TGDaemonClass
             Dim tMySender As SharedMemClass = DirectCast(PlayerGuidToSenderShared.Item(playerId), SharedMemClass)
             If Not tMySender.Send(msg.Hash) Then
                 ' Resend the message one more time if the queue was full.
-                If tMySender.LastError = MemClass.ExpectedErrorTypes.SegmentFull Then
+                If tMySender.LastError = MemClass.ExpectedErrorTypes.InsufficientFreeMemoryForOperation Then
                     ' Sleep for the scheduler, to let the listener side get a chance to empty the buffer
                     ' without stealing any of its CPU time.
                     System.Threading.Thread.Sleep(0)
                     If Not tMySender.Send(msg.Hash) Then
                         Throw New TGException(String.Concat(FileName, ": SendMsgToPlayer Exception Could not send message. LastErr=", tMySender.LastError.ToString()))
                     End If
-                ElseIf tMySender.LastError = MemClass.ExpectedErrorTypes.HasNoListeners Then
+                ElseIf tMySender.LastError = MemClass.ExpectedErrorTypes.Disposed Then
                     If msg.Contains("AutoStart") AndAlso (msg.Item("AutoStart") = True) Then
                     End If
                 Else
@@ -1021,14 +916,14 @@ Partial Public Class TGDaemonClass
                 tMySender = DirectCast(PlayerGuidToSenderShared.Item(tPlayerId), SharedMemClass)
                 If Not tMySender.Send(msg.Hash) Then
                     ' Resend the message one more time if the queue was full.
-                    If tMySender.LastError = MemClass.ExpectedErrorTypes.SegmentFull Then
+                    If tMySender.LastError = MemClass.ExpectedErrorTypes.InsufficientFreeMemoryForOperation Then
                         ' Sleep for the scheduler, to let the listener side get a chance to empty the buffer
                         ' without stealing any of its CPU time.
                         System.Threading.Thread.Sleep(0)
                         If Not tMySender.Send(msg.Hash) Then
                             Throw New TGException(String.Concat(FileName, ": SendMsgToPlayer Exception Could not send message. LastErr=", tMySender.LastError.ToString()))
                         End If
-                    ElseIf tMySender.LastError = MemClass.ExpectedErrorTypes.HasNoListeners Then
+                    ElseIf tMySender.LastError = MemClass.ExpectedErrorTypes.Disposed Then
                         If msg.Contains("AutoStart") AndAlso (msg.Item("AutoStart") = True) Then
                         End If
                     Else
@@ -1085,8 +980,8 @@ Partial Public Class TGDaemonClass
     ''' <summary>Send message to heartbeat of imminent shutdown.</summary>
     Private Sub MsgLastWordToHeartbeat()
         ' Send our last word to the Heart.
-        Dim tMsg As New TGMsgClass(TGMsgClass.TGClientMsgs.HeartbeatMsg)
-        tMsg.Add("SubType", TGMsgClass.HeartbeatMsgSubtype.Offline)
+        Dim tMsg As New TGMsgClass(TGMsgClass.TGClientMsgs.Heartbeat)
+        tMsg.Add("SubType", TGMsgClass.HeartbeatMsgSubtype.NodeServerShutdown)
         tMsg.Add("HostInfo", MyServerInfo)
         SendServerMessage(NodeConnection.ConnectionType.BeatServer, tMsg)
     End Sub
@@ -1100,23 +995,6 @@ Partial Public Class TGDaemonClass
         If Not tHash.Contains(hostInfo.Id) Then
             tHash.Add(hostInfo.Id, hostInfo)
         End If
-    End Sub
-
-    ''' <summary>This is our heartbeat, which is called by the heartbeat timer.</summary>
-    Protected Overrides Sub HeartbeatUpdate(ByVal state As Object)
-
-        ' Update our load to the other servers in our system.
-        Dim tMsg As New TGMsgClass(TGMsgClass.TGClientMsgs.HeartbeatMsg)
-        ' Add whether we're still online or not.
-        If Not StartupReplyReceived Then
-            tMsg.Add("SubType", TGMsgClass.HeartbeatMsgSubtype.StartupMsg)
-        Else
-            tMsg.Add("SubType", TGMsgClass.HeartbeatMsgSubtype.Online)
-        End If
-
-        ' Send to all servers in the system to let them know we're still online.
-        tMsg.Add("HostInfo", MyServerInfo)
-        SendServerMessage(NodeConnection.ConnectionType.BeatServer, tMsg)
     End Sub
 
     Private Sub OnFakeServerTimer(ByVal e As Object)
@@ -1139,7 +1017,7 @@ Partial Public Class TGDaemonClass
 
     Private Sub ReadyToPlay(ByVal group As GameGroup)
         Dim tMsg As New TGMsgClass(TGMsgClass.TGClientMsgs.GameMsg)
-        tMsg.Add("SubType", TGMsgClass.GameMsgSubtype.UserConnected)
+        tMsg.Add("SubType", TGMsgClass.GameMsgSubtype.AdminConnected)
         tMsg.Add("PlayerNum", 0)
 
         ' Add the players array for everyone to get (a particular player will replace the player num when
@@ -1184,7 +1062,7 @@ Partial Public Class TGDaemonClass
 
         ' Create and send database request message to CommServer.
         Dim tMsg As New TGMsgClass(TGMsgClass.TGClientMsgs.GameMsg)
-        tMsg.Add("SubType", TGMsgClass.GameMsgSubtype.GameOverData)
+        tMsg.Add("SubType", TGMsgClass.GameMsgSubtype.GameOverResults)
         tMsg.Add("HostInfo", MyServerInfo)
         tMsg.Add("Channel", internalFileName)
         tMsg.Add("GroupGUID", group.Id)
@@ -1210,95 +1088,12 @@ Partial Public Class TGDaemonClass
 
     ' **************** Convert from client to frontend
 
-    Private Function SerializeObjectToByteArray(ByVal data As System.Runtime.Serialization.ISerializable) As Byte()
-        Dim data2Send As MemoryStream = New MemoryStream()
-        Try
-            Dim bf As BinaryFormatter = New BinaryFormatter
-            bf.Serialize(data2Send, data)
-            Return data2Send.ToArray
-        Catch exp As SerializationException
-            LogMessage("Exception: " & internalFileName & " SerializeObjectToByteArray " & exp.Message)
-        Finally
-            If (Not data2Send Is Nothing) Then
-                data2Send.Close()
-            End If
-
-        End Try
-    End Function
-
-    Private Function DeserializeByteArrayToObject(ByVal data() As Byte) As System.Runtime.Serialization.ISerializable
-        Dim dataAsStream As MemoryStream = New MemoryStream()
-        Try
-            Dim bf As BinaryFormatter = New BinaryFormatter
-            dataAsStream.Write(data, 0, data.Length)
-            dataAsStream.Position = 0
-            Return DirectCast(bf.Deserialize(dataAsStream), ISerializable)
-
-        Catch exp As SerializationException
-            LogMessage("Exception: " & internalFileName & " DeserializeByteArrayToObject " & exp.Message)
-
-            ' Post the error back to the GameDaemon.
-            RaiseEvent PostErrorEvent(Me, New PostErrorEventArgs(String.Concat(String.Concat("An error occurred while Deserializing a ", internalFileName, " message: " & vbCrLf, exp.Message), vbCrLf & "Please check the types you are passing in at message creation time, " & vbCrLf & "and make sure they exist on the server as well, and with exactly the same fully specified type name.")))
-        Finally
-            If (Not dataAsStream Is Nothing) Then
-                dataAsStream.Close()
-            End If
-        End Try
-    End Function
-
-    Private Function WriteByteArrayToStream(ByVal playerNumber As Integer, ByVal dataArray() As Byte) As Long
-        Dim cInfo As CultureInfo = System.Threading.Thread.CurrentThread.CurrentUICulture
-        Dim numBytesWritten As Long = -1
-        Dim tFileStream As FileStream
-        Try
-            tFileStream = New FileStream(internalFileName & "-Player-" & playerNumber.ToString(cInfo) & "-DataBlock.dat", FileMode.Create)
-            tFileStream.Write(dataArray, 0, dataArray.Length)
-            numBytesWritten = dataArray.Length
-        Catch exp As IOException
-            LogMessage("Exception: " & internalFileName & " WriteByteArrayToStream " & exp.Message)
-            ' Do nothing here.
-        Finally
-            If (Not tFileStream Is Nothing) Then
-                tFileStream.Close()
-            End If
-        End Try
-
-        Return numBytesWritten
-    End Function
-
-    Private Function ReadByteArrayFromStream(ByVal playerNumber As Integer, ByRef dataArray() As Byte) As Long
-        Dim cInfo As CultureInfo = System.Threading.Thread.CurrentThread.CurrentUICulture
-        Dim numBytesRead As Long = -1
-        Dim tFileStream As FileStream
-        Try
-            Dim tFileName As String = internalFileName & "-Player-" & playerNumber.ToString(cInfo) & "-DataBlock.dat"
-            Dim tFileInfo As New FileInfo(tFileName)
-            If tFileInfo.Exists Then
-                ' resize the array because tFileInfo.Length is now known
-                ' to be a valid value (non-existant files return Length = 0).
-                ReDim dataArray(CType(tFileInfo.Length, Integer))
-                tFileStream = New FileStream(tFileName, FileMode.Open, FileAccess.Read)
-                tFileStream.Read(dataArray, 0, CType(tFileInfo.Length, Integer))
-                numBytesRead = dataArray.Length
-            End If
-        Catch exp As IOException
-            LogMessage("Exception: " & internalFileName & " ReadByteArrayFromStream " & exp.Message)
-            ' Do nothing here.
-        Finally
-            If (Not tFileStream Is Nothing) Then
-                tFileStream.Close()
-            End If
-        End Try
-
-        Return numBytesRead
-    End Function
-
 #Region "TEST CONSTANTS AND CORRESPONDING FUNCTIONS --- OVERRIDEN BY SERVERS"
 
     Private Function CreateGroup(ByVal sGame As String) As GameGroup
         Dim iGrp As New GameGroup(sGame, MyServerInfo)
         iGrp.Id = Guid.NewGuid()
-        For i As Integer = 0 To internalNumPlayers - 1
+        For i As Integer = 0 To NumPlayers - 1
             Dim tmpP As New GamePerson(Guid.NewGuid, CreateNick(i), CreateLoginName(i))
             tmpP.PlayerNumber = i
             iGrp.PlayerAdd(tmpP)
@@ -1329,10 +1124,10 @@ Partial Public Class TGDaemonClass
     End Function
 #End Region
 
-    Protected Overloads Function CanSendServerMessage() As Boolean
+    Protected Overrides Function CanSendServerMessage() As Boolean
         Return True
     End Function  ' Allow sending all messages.
-    Protected Overloads Function CanHandleOnTGBeatMsg() As Boolean
+    Protected Overrides Function CanHandleOnTGBeatMsg() As Boolean
         Return True
     End Function  ' Allow all messages for now
 

@@ -18,8 +18,37 @@ Public MustInherit Class TGNodeServer
    Implements INodeServer
    Implements IDisposable
 
-   Public Event StatusMsgEvent As INodeServer.StatusMsgEventEventHandler
+   Public Event StatusMsgEvent As INodeServer.StatusMsgEventEventHandler Implements INodeServer.StatusMsgEvent
 #Region " Vars and Properties "
+
+   ''' <summary>
+   ''' Detailed information about this node server.
+   ''' </summary>
+   Public MustOverride ReadOnly Property Info() As ServerInfo
+
+   ''' <summary>
+   ''' The name of this node server.
+   ''' </summary>
+   Public MustOverride ReadOnly Property ServerName() As String
+
+   ''' <summary>
+   ''' The name this server writes its log lines and files under.
+   ''' </summary>
+   Protected MustOverride ReadOnly Property FileName() As String
+
+   Protected MustOverride Sub LoadConfiguration()
+   Protected MustOverride Sub SaveConfiguration()
+
+   ''' <summary>
+   ''' Handles a message that arrives on this server's own queue.
+   ''' </summary>
+   Protected MustOverride Sub OnTGMsg(ByVal sender As Object, ByVal e As MsgReceivedEventArgs)
+   Protected MustOverride Sub MessageHandlerHeartbeat(ByVal msg As TGMsgClass)
+
+   ''' <summary>
+   ''' Called by MyTimer to send this server's heartbeat.
+   ''' </summary>
+   Protected MustOverride Sub HeartbeatUpdate(ByVal state As Object)
 
    ''' <summary>
    ''' HeartbeatTimeout returns this value, in seconds, and no member can change it.
@@ -230,6 +259,7 @@ Public MustInherit Class TGNodeServer
    Protected Overridable Sub LogMessage(ByVal message As String, ByVal itemToSave As System.Collections.IDictionary)
       ' The console line is always written, even when IsLogging is False.
       ErrorManagement.TGWriteLine(FileName & ": " & message)
+      RaiseEvent StatusMsgEvent(Me, New StatusMsgEventArgs(message))
       If IsLogging Then
          Try
             ' MyServerInfo must be set before logging while IsLogging is True; otherwise Id

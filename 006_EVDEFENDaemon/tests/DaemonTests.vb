@@ -1,0 +1,176 @@
+Imports System.Runtime.Serialization.Formatters.Binary
+
+''' <summary>Plays the client side of the test harness as TGGameClass does: a listener of its own and a sender to "TestHarnessSvrQ".</summary>
+Friend Class HarnessClient
+    Implements IDisposable
+    Public ReadOnly Address As String = "c" & Guid.NewGuid().ToString("N")
+    Public Listener As SharedMemClass
+    Private ReadOnly Sender As SharedMemClass
+
+    Public Sub New()
+        Dim err As MemClass.ExpectedErrorTypes
+        Listener = SharedMemClass.MakeListener(8192, Address, err)
+        Sender = SharedMemClass.MakeSender("TestHarnessSvrQ", err)
+        Assert.Equal(MemClass.ExpectedErrorTypes.None, err)
+    End Sub
+
+    Public Sub Send(ByVal data As Hashtable)
+        Dim msg As New TGMsgClass(TGMsgClass.TGClientMsgs.GameMsg)
+        msg.Add("GroupGUID", Guid.Empty)
+        msg.Add("ClientAppAddress", Address)
+        If data IsNot Nothing Then msg.Add("Data", Serialize(data))
+        Assert.True(Sender.Send(msg.Hash))
+    End Sub
+
+    ''' <summary>Waits for the next message in the client's queue.</summary>
+    Public Function Receive(Optional ByVal seconds As Integer = 10) As TGMsgClass
+        Dim until As DateTime = Now.AddSeconds(seconds)
+        Dim data As Hashtable = Nothing
+        Do
+            Listener.ReceiveQueueData(data)
+            If data IsNot Nothing Then Return New TGMsgClass(data)
+            Threading.Thread.Sleep(20)
+        Loop While Now < until
+        Return Nothing
+    End Function
+
+    Public Shared Function Serialize(ByVal data As Object) As Byte()
+        Dim ms As New MemoryStream()
+        Dim bf As New BinaryFormatter()
+        bf.Serialize(ms, data)
+        Return ms.ToArray()
+    End Function
+
+    Public Shared Function DataOf(ByVal msg As TGMsgClass) As Hashtable
+        Return CType(New BinaryFormatter().Deserialize(New MemoryStream(CType(msg("Data"), Byte()))), Hashtable)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Listener IsNot Nothing Then Listener.Dispose()
+        Listener = Nothing
+        Sender.Dispose()
+    End Sub
+End Class
+
+Public Class DaemonTests
+    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+        Dim until As DateTime = Now.AddSeconds(10)
+        While Not condition() AndAlso Now < until
+            Threading.Thread.Sleep(20)
+        End While
+        Return condition()
+    End Function
+
+    <Fact>
+    Public Sub TestHarnessModeLinksTwoClientsAndCarriesTheirMessages()
+        Dim channel As String = "DaemonTest" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim ini As String = Path.Combine(Windows.Forms.Application.StartupPath, channel & ".ini")
+        File.WriteAllText(ini, "NumPlayers = 2" & vbCrLf)
+        Dim daemon As New TGDaemonClass()
+        Dim groups As New List(Of Guid)
+        Dim playerMsgs As New List(Of PlayerMsgEventArgs)
+        Dim playerData As PlayerDataEventArgs = Nothing
+        AddHandler daemon.NewGroupEvent, Sub(s, e) groups.Add(e.GroupId)
+        AddHandler daemon.PlayerMsgEvent, Sub(s, e) playerMsgs.Add(e)
+        AddHandler daemon.PlayerDataEvent, Sub(s, e) playerData = e
+        Try
+            Assert.True(daemon.Startup(channel))
+            Assert.True(daemon.IsTestHarnessMode)
+            Using a As New HarnessClient(), b As New HarnessClient()
+                a.Send(Nothing)
+                b.Send(Nothing)
+                Dim readyA As TGMsgClass = a.Receive(), readyB As TGMsgClass = b.Receive()
+                Assert.Equal(TGMsgClass.GameMsgSubtype.AdminConnected, CType(readyA("SubType"), TGMsgClass.GameMsgSubtype))
+                Assert.Equal(TGMsgClass.GameMsgSubtype.AdminConnected, CType(readyB("SubType"), TGMsgClass.GameMsgSubtype))
+                Assert.Equal(0, readyA("PlayerNum"))
+                Assert.Equal(1, readyB("PlayerNum"))
+                Dim players As Hashtable = CType(readyB("PlayerData"), Hashtable)
+                Assert.Equal("TestZero", CType(players(0), Hashtable)("Nick"))
+                Assert.Equal("TestOne", CType(players(1), Hashtable)("Nick"))
+                Assert.True(WaitFor(Function() groups.Count = 1))
+                Dim groupId As Guid = groups(0)
+
+                b.Send(New Hashtable From {{"Move", 7}})
+                Assert.True(WaitFor(Function() playerMsgs.Count = 1))
+                Assert.Equal(1, playerMsgs(0).PlayerNumber)
+                Assert.Equal(groupId, playerMsgs(0).GroupId)
+                Assert.Equal(7, playerMsgs(0).Msg("Move"))
+
+                daemon.MsgToPlayer(groupId, 1, New Hashtable From {{"To", "b"}})
+                daemon.MsgToGroup(groupId, New Hashtable From {{"To", "all"}})
+                Dim first As TGMsgClass = b.Receive()
+                Assert.Equal(TGMsgClass.GameMsgSubtype.Game, CType(first("SubType"), TGMsgClass.GameMsgSubtype))
+                Assert.Equal("b", HarnessClient.DataOf(first)("To"))
+                Assert.Equal("all", HarnessClient.DataOf(b.Receive())("To"))
+                Assert.Equal("all", HarnessClient.DataOf(a.Receive())("To"))
+
+                daemon.StoreDataBlock(groupId, 0, New Hashtable From {{"Score", 12}})
+                daemon.RetrieveDataBlock(groupId, 0)
+                Assert.NotNull(playerData)
+                Assert.Equal(0, playerData.PlayerNumber)
+                Assert.Equal(12, CType(playerData.CustomData, Hashtable)("Score"))
+
+                daemon.GameOverMsgToGroup(groupId)
+                For Each c As HarnessClient In {a, b}
+                    Dim over As TGMsgClass = c.Receive()
+                    Assert.Equal(TGMsgClass.TGClientMsgs.Group, over.Type)
+                    Assert.Equal(TGMsgClass.GroupMsgSubtype.GameOver, CType(over("SubType"), TGMsgClass.GroupMsgSubtype))
+                Next
+
+                ' A client that has gone: its messages are dropped and the daemon goes on.
+                a.Listener.Dispose()
+                a.Listener = Nothing
+                daemon.MsgToPlayer(groupId, 0, New Hashtable From {{"To", "gone"}})
+                daemon.MsgToGroup(groupId, New Hashtable From {{"To", "rest"}})
+                Assert.Equal("rest", HarnessClient.DataOf(b.Receive())("To"))
+                Assert.Single(groups)
+            End Using
+        Finally
+            daemon.Shutdown()
+            daemon.Dispose()
+            File.Delete(ini)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GroupAndPersonSerializationRoundTrip()
+        Dim host As New ServerInfo()
+        Dim group As New GameGroup("Chess", host)
+        group.Id = Guid.NewGuid()
+        Dim p As New GamePerson(Guid.NewGuid(), "ann", "acct", GamePerson.PurchaseLevel.Gold)
+        p.PlayerNumber = 1
+        p.Rank = 3
+        group.PlayerAdd(p)
+        group.TotalMoves = 9
+        group.Settings("Board") = 5
+        Dim ms As New MemoryStream(HarnessClient.Serialize(group))
+        Dim back As GameGroup = CType(New BinaryFormatter().Deserialize(ms), GameGroup)
+        Assert.Equal(group.Id, back.Id)
+        Assert.Equal("Chess", back.GameName)
+        Assert.Equal(9L, back.TotalMoves)
+        Assert.Equal(5, back.Settings("Board"))
+        Assert.Equal(p.Id, back.PlayerNumberToGuid(1))
+        Assert.Equal(1, back.PlayerGuidToNumber(p.Id))
+        Dim q As GamePerson = CType(back.Players(1), GamePerson)
+        Assert.Equal("ann", q.Nick)
+        Assert.Equal(3, q.Rank)
+        Assert.Equal(GamePerson.PurchaseLevel.Gold, q.BoughtGameLevel)
+    End Sub
+
+    <Fact>
+    Public Sub LogWritesItsHourlyFile()
+        Dim folder As String = "log" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim log As New Log(folder)
+        log.Write("first line")
+        log.Write("two" & vbCrLf & "lines")
+        Dim files() As String = Directory.GetFiles(folder, "*.txt", SearchOption.AllDirectories)
+        Assert.Single(files)
+        Assert.Matches(folder & "-\d{6}-\d{2}\.txt$", files(0))
+        Dim text As String = File.ReadAllText(files(0))
+        Assert.Contains("Start Log", text)
+        Assert.Matches("\d\d:\d\d  first line", text)
+        Assert.Contains("[", text)
+        Assert.Contains("  lines", text)
+        Directory.Delete(folder, True)
+    End Sub
+End Class
