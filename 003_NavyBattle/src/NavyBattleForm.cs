@@ -304,7 +304,7 @@ namespace NavyBattle
 
 		public void AdminEventHandler(object sender, AdminEventArgs e) {
 			switch(e.Type){
-			case AdminEventType.InitialPlayerList:
+			case AdminEventType.Connected:
 				int numOfPlayers = (int)e.Data["PlayerNum"];
 				Hashtable playerData = (Hashtable)e.Data["PlayerData"];
 				foreach (DictionaryEntry entry in playerData){
@@ -316,12 +316,8 @@ namespace NavyBattle
 					int hasBoughtGameLevel = (int)values["HasBoughtGameLevel"];
 				}
 				break ;
-			case AdminEventType.GameClosing:
+			case AdminEventType.Shutdown:
 				OnClose(true);
-				break ;
-			case AdminEventType.NoMoreTables:
-			case AdminEventType.AdminMessage:
-			case AdminEventType.EngineQuit:
 				break ;
 			default:
 				break ;

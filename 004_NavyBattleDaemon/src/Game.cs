@@ -11,7 +11,6 @@
 
 using System;
 using System.Collections;
-using TG;
 using EVDEFEN.Daemon;
 
 namespace NavyBattleDaemon
@@ -145,7 +144,7 @@ namespace NavyBattleDaemon
 			int opponentNum = (playerNum + 1) % NumPlayers;
 			MsgToPlayerEvent (m_id, opponentNum, msg);
 			GamePerson player = (GamePerson)m_group.Players[playerNum];
-			player.PlayerStatus = GamePerson.UserStatus.hasLeftGame;
+			player.PlayerStatus = GamePerson.UserStatus.Dropped;
 			
     			// count active players
     			int numActive = 0;
@@ -153,7 +152,7 @@ namespace NavyBattleDaemon
     			while (idEnumer.MoveNext())
     			{		
       				player = (GamePerson)idEnumer.Value; 
-      				if (player.PlayerStatus == GamePerson.UserStatus.isActiveGame)
+      				if (player.PlayerStatus == GamePerson.UserStatus.Connected)
 					numActive++;
     			}
 

@@ -12,7 +12,6 @@ using System;
 using System.Collections;
 using System.Runtime.InteropServices;
 using EVDEFEN.Daemon;
-using TG;
 namespace NavyBattleDaemon
 {
 	internal class GameDaemon : IGameDaemon
@@ -152,7 +151,7 @@ namespace NavyBattleDaemon
 				
 				// Players are marked active before any message is sent. ProcessUserLeavingGame
 				// counts these statuses to decide when the game ends.
-				player.PlayerStatus = GamePerson.UserStatus.isActiveGame;
+				player.PlayerStatus = GamePerson.UserStatus.Connected;
 			}
 			
 			// broadcast the player list

@@ -159,7 +159,7 @@ Public NotInheritable Class TGDaemonHarness
             End If
             ' The backslash is added to DaemonFilePath itself, so Shutdown saves the path in this
             ' form.
-            If Not DaemonFilePath.EndsWith("\") Then DaemonFilePath += "\"
+            If Not DaemonFilePath.EndsWith(Path.DirectorySeparatorChar) Then DaemonFilePath += Path.DirectorySeparatorChar
             If Directory.Exists(DaemonFilePath) Then
                 Dim i As Integer
                 Dim FileNames As String()
@@ -800,7 +800,7 @@ Public NotInheritable Class TGDaemonHarness
                 Dim personNode As TreeNode = FindPersonNode(gameNode, e.PlayerGuid)
                 Dim nodeInfo As NodeData = CType(gameNode.Tag, NodeData)
                 If Not (personNode Is Nothing) Then
-                    Parent.TreeView1.Nodes.Remove(personNode)
+                    personNode.Remove()
                     nodeInfo.Text += "Player Left: " & e.PlayerGuid.ToString() & Environment.NewLine
                 Else
                     nodeInfo.Text += "Leaving Player could not be found: " & e.PlayerGuid.ToString() & Environment.NewLine
@@ -820,7 +820,7 @@ Public NotInheritable Class TGDaemonHarness
             Dim gameNode As TreeNode = FindGameNode(daemonNode, e.GroupId)
             If Not (gameNode Is Nothing) Then
                 ' Removing the game node also removes its player nodes.
-                Parent.TreeView1.Nodes.Remove(gameNode)
+                gameNode.Remove()
             End If
             Dim nodeInfo As NodeData = CType(daemonNode.Tag, NodeData)
             Dim culture As CultureInfo = Thread.CurrentThread.CurrentUICulture

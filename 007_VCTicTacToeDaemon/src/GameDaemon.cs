@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
-using TG.ActivityLog;
 using EVDEFEN.Daemon;
 
 namespace VCTicTacToeDaemon

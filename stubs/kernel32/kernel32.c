@@ -5,14 +5,17 @@
  * calls the code makes, with the behaviour its callers rely on.
  *
  * Every named object lives in one POSIX shared-memory table guarded by one robust,
- * process-shared mutex; a process-shared condition variable wakes every waiter whenever an
- * object changes. An object records which processes hold handles to it: it goes with the last
- * CloseHandle, or when every process that held it has died. File mappings are shared-memory
- * segments of their own. errno carries the Windows last-error value (Mono hands it to
- * Marshal.GetLastWin32Error).
+ * process-shared mutex; whenever an object changes, a shared counter is bumped and every
+ * waiter is woken through a futex on it (a process that dies while waiting leaves nothing
+ * behind, unlike a process-shared condition variable). An object records which processes
+ * hold handles to it: it goes with the last CloseHandle, or when every process that held it
+ * has died. File mappings are shared-memory segments of their own. errno carries the Windows
+ * last-error value (Mono hands it to Marshal.GetLastWin32Error).
  */
 #define _GNU_SOURCE
 #include <errno.h>
+#include <limits.h>
+#include <linux/futex.h>
 #include <fcntl.h>
 #include <pthread.h>
 #include <signal.h>
@@ -43,7 +46,7 @@
 #define MAX_NAME 200
 #define MAX_HANDLES 4096
 #define MAX_VIEWS 1024
-#define TABLE_MAGIC 0x4b333202u
+#define TABLE_MAGIC 0x4b333203u
 
 enum kind { FREE, MUTEX, EVENT, MAPPING };
 
@@ -67,7 +70,7 @@ typedef struct {
     unsigned magic;
     unsigned next_serial;
     pthread_mutex_t guard;
-    pthread_cond_t changed;
+    unsigned changed;
     object objects[MAX_OBJECTS];
 } table;
 
@@ -102,11 +105,6 @@ static void attach(void)
         pthread_mutexattr_setpshared(&ma, PTHREAD_PROCESS_SHARED);
         pthread_mutexattr_setrobust(&ma, PTHREAD_MUTEX_ROBUST);
         pthread_mutex_init(&t->guard, &ma);
-        pthread_condattr_t ca;
-        pthread_condattr_init(&ca);
-        pthread_condattr_setpshared(&ca, PTHREAD_PROCESS_SHARED);
-        pthread_condattr_setclock(&ca, CLOCK_MONOTONIC);
-        pthread_cond_init(&t->changed, &ca);
         t->next_serial = 1;
         t->magic = TABLE_MAGIC;
     }
@@ -124,6 +122,13 @@ static int lock(void)
 }
 
 static void unlock(void) { pthread_mutex_unlock(&T->guard); }
+
+/* Tells every waiter, in any process, that an object has changed. */
+static void changed(void)
+{
+    __atomic_add_fetch(&T->changed, 1, __ATOMIC_SEQ_CST);
+    syscall(SYS_futex, &T->changed, FUTEX_WAKE, INT_MAX, NULL, NULL, 0);
+}
 
 static void mapping_path(char *buf, size_t n, object *o)
 {
@@ -285,7 +290,7 @@ static int change(intptr_t handle, int kind, int what)
     else if (kind == EVENT) o->signaled = what;
     else if (o->owner_pid != getpid() || o->owner_tid != tid() || o->recursion == 0) err = ERROR_NOT_OWNER;
     else if (--o->recursion == 0) o->owner_pid = o->owner_tid = 0;
-    if (!err) pthread_cond_broadcast(&T->changed);
+    if (!err) changed();
     unlock();
     errno = err;
     return err == 0;
@@ -355,8 +360,12 @@ int WaitForMultipleObjects(int count, const intptr_t *list, int wait_all, int mi
         if (milliseconds != INFINITE &&
             (deadline.tv_sec < slice.tv_sec || (deadline.tv_sec == slice.tv_sec && deadline.tv_nsec < slice.tv_nsec)))
             slice = deadline;
-        if (pthread_cond_timedwait(&T->changed, &T->guard, &slice) == EOWNERDEAD)
-            pthread_mutex_consistent(&T->guard);
+        struct timespec rest = { slice.tv_sec - now.tv_sec, slice.tv_nsec - now.tv_nsec };
+        if (rest.tv_nsec < 0) { rest.tv_sec--; rest.tv_nsec += 1000000000L; }
+        unsigned seen = __atomic_load_n(&T->changed, __ATOMIC_SEQ_CST);
+        unlock();
+        syscall(SYS_futex, &T->changed, FUTEX_WAIT, seen, &rest, NULL, 0);
+        lock();
     }
 }
 
@@ -440,7 +449,7 @@ int CloseHandle(intptr_t handle)
     handles[handle / 4 - 1].used = 0;
     hold(o, -1);
     prune(o);
-    pthread_cond_broadcast(&T->changed);
+    changed();
     unlock();
     errno = 0;
     return 1;
