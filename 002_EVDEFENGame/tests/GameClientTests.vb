@@ -9,16 +9,22 @@ Public Class GameClientTests
     End Sub
 
     <Fact>
-    Public Sub ReportErrorAppendsAnEntryToTheErrorLog()
-        Dim log As String = Path.Combine(Windows.Forms.Application.StartupPath, "ErrorLog.txt")
-        Dim before As String = If(File.Exists(log), File.ReadAllText(log), "")
-        Reporter.ReportError("first problem " & Guid.NewGuid().ToString())
-        Reporter.ReportError("second problem")
-        Dim added As String = File.ReadAllText(log).Substring(before.Length)
-        Assert.Contains("<error>", added)
-        Assert.Contains("first problem", added)
-        Assert.True(added.IndexOf("second problem") > added.IndexOf("first problem"))
-        Assert.Contains("User = Could not Retrieve Account", added)
-        Assert.Contains("GUIDc = Could not Retrieve Guid", added)
+    Public Sub ReportErrorAppendsAnEntryToTheErrorLogInTheClientsRootPath()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "client" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(root)
+        Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\PelraLin\Client")
+        key.SetValue("RootPath", root)
+        Try
+            Reporter.ReportError("first problem")
+            Reporter.ReportError("second problem")
+        Finally
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\PelraLin")
+        End Try
+        Dim text As String = File.ReadAllText(Path.Combine(root, "ErrorLog.txt"))
+        Assert.StartsWith("<error>", text)
+        Assert.True(text.IndexOf("second problem") > text.IndexOf("first problem"))
+        Assert.Contains("User = Could not Retrieve Account", text)
+        Assert.Contains("GUIDc = Could not Retrieve Guid", text)
+        Directory.Delete(root, True)
     End Sub
 End Class
