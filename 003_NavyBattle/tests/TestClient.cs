@@ -42,6 +42,22 @@ namespace NavyBattle.Tests
 			Assert.True(m_Sender.Send(msg.Hash));
 		}
 
+		/// <summary>Waits for the daemon's AdminConnected and returns the player number it gives.</summary>
+		public int WaitConnected()
+		{
+			DateTime until = DateTime.Now.AddSeconds(10);
+			while (DateTime.Now < until)
+			{
+				Hashtable data = null;
+				m_Listener.ReceiveQueueData(ref data);
+				if (data != null && (TGMsgClass.GameMsgSubtype)data["SubType"] == TGMsgClass.GameMsgSubtype.AdminConnected)
+					return (int)data["PlayerNum"];
+				if (data == null)
+					Thread.Sleep(20);
+			}
+			return -1;
+		}
+
 		/// <summary>The Data of the next game message that arrives, or null after 10 seconds.</summary>
 		public Hashtable Receive()
 		{
