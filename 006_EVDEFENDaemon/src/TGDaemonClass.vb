@@ -174,7 +174,7 @@ Partial Public Class TGDaemonClass
         End If
     End Sub
 
-    ''' <summary>Starts the server for a channel: loads the channel's configuration and, in test-harness mode, listens for game clients on "TestHarnessSvrQ".</summary>
+    ''' <summary>Starts the server for a channel: loads the channel's configuration and, in test-harness mode, listens for game clients on "TestHarnessSvrQ"; in production mode connects to the heartbeat and comm servers' queues.</summary>
     <Description(0, "Starts the server for the given channel.")> _
     Public Overrides Function Startup(ByVal startParameters As String) As Boolean
         ChannelName = startParameters
@@ -182,6 +182,16 @@ Partial Public Class TGDaemonClass
         LoadConfiguration()
         If IsTestHarnessMode Then
             StartDaemonQTestListener()
+        Else
+            ' Production: the channel's game queue (from the comm server) and heartbeat queue,
+            ' and the heartbeat that announces this server to the BeatServer machine.
+            MyQ = New NodeConnection(ChannelName, MyServerInfo.MachineName, NodeConnection.ConnectionType.GameServer)
+            AddHandler MyQ.MsgReceivedEvent, New NodeConnection.MsgReceivedEventHandler(AddressOf OnTGMsg)
+            MyQ.Enable()
+            MyBeatQ = New NodeConnection(ChannelName, BeatServer, NodeConnection.ConnectionType.BeatServer)
+            AddHandler MyBeatQ.MsgReceivedEvent, New NodeConnection.MsgReceivedEventHandler(AddressOf OnTGBeatMsg)
+            MyBeatQ.Enable()
+            MyTimer = New System.Threading.Timer(AddressOf HeartbeatUpdate, Nothing, 0, CInt(HeartbeatTimeout) * 1000)
         End If
         Return True
     End Function
