@@ -1,7 +1,7 @@
 Imports System.Runtime.Serialization.Formatters.Binary
 
 Public Class DaemonTests
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+    Friend Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
         Dim until As DateTime = Now.AddSeconds(10)
         While Not condition() AndAlso Now < until
             Threading.Thread.Sleep(20)

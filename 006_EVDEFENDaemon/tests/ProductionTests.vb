@@ -86,11 +86,7 @@ Public Class ProductionTests
             settings.Add("Logging", False)
             Assert.True(daemon.Logging)
             Post("tgheartbeat" & channel, settings)
-            Dim until As DateTime = Now.AddSeconds(10)
-            While daemon.Logging AndAlso Now < until
-                Threading.Thread.Sleep(20)
-            End While
-            Assert.False(daemon.Logging)
+            Assert.True(DaemonTests.WaitFor(Function() Not daemon.Logging))
 
             ' The comm server hands over a group; its players connect.
             Dim group As New GameGroup(channel, host)
@@ -117,10 +113,7 @@ Public Class ProductionTests
             Dim move As TGMsgClass = GameMsg(p1, group, host)
             move.Add("Data", HarnessClient.Serialize(New Hashtable From {{"Move", 3}}))
             Post("tggame" & channel, move)
-            until = Now.AddSeconds(10)
-            While fromPlayer Is Nothing AndAlso Now < until
-                Threading.Thread.Sleep(20)
-            End While
+            Assert.True(DaemonTests.WaitFor(Function() fromPlayer IsNot Nothing))
             Assert.Equal(1, fromPlayer.PlayerNumber)
             Assert.Equal(3, fromPlayer.Msg("Move"))
 
@@ -143,10 +136,7 @@ Public Class ProductionTests
             reply.Add("SubType", TGMsgClass.GameMsgSubtype.CustomDataBlock)
             reply.Add("Data", store("Data"))
             Post("tggame" & channel, reply)
-            until = Now.AddSeconds(10)
-            While data Is Nothing AndAlso Now < until
-                Threading.Thread.Sleep(20)
-            End While
+            Assert.True(DaemonTests.WaitFor(Function() data IsNot Nothing))
             Assert.Equal(0, data.PlayerNumber)
             Assert.Equal(5, CType(data.CustomData, Hashtable)("Score"))
 
@@ -159,10 +149,7 @@ Public Class ProductionTests
             groupDead.Add("GroupID", group.Id)
             groupDead.Add("HostInfo", host)
             Post("tggame" & channel, groupDead)
-            until = Now.AddSeconds(10)
-            While dead.Count = 0 AndAlso Now < until
-                Threading.Thread.Sleep(20)
-            End While
+            Assert.True(DaemonTests.WaitFor(Function() dead.Count > 0))
             Assert.Equal(New List(Of Guid) From {group.Id}, dead)
         Finally
             daemon.Shutdown()
