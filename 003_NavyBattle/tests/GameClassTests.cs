@@ -70,9 +70,7 @@ namespace NavyBattle.Tests
 					string[] lines = output.Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
 					Assert.Equal(new[] { "Admin Connected 0", "Game 1", "Sent True" }, Array.ConvertAll(lines, l => l.Trim()));
 				}
-				DateTime until = DateTime.Now.AddSeconds(10);
-				while (fromPlayer.Count == 0 && DateTime.Now < until)
-					Thread.Sleep(20);
+				Assert.True(TestClient.WaitFor(() => fromPlayer.Count > 0));
 				Hashtable reply = Assert.Single(fromPlayer);
 				Assert.Equal(2, reply["Reply"]);
 			}

@@ -12,14 +12,6 @@ namespace NavyBattle.Tests
 	/// <summary>The NavyBattle daemon as the harness loads it, with two test-harness clients.</summary>
 	public class GameDaemonTests
 	{
-		private static bool WaitFor(Func<bool> condition)
-		{
-			DateTime until = DateTime.Now.AddSeconds(10);
-			while (!condition() && DateTime.Now < until)
-				Thread.Sleep(20);
-			return condition();
-		}
-
 		[Fact]
 		public void APlayerLeavingTellsTheOtherAndEndsTheGame()
 		{
@@ -46,7 +38,7 @@ namespace NavyBattle.Tests
 					Assert.Equal(0, readyA["YourPlayerNum"]);
 					Assert.Equal(1, readyB["YourPlayerNum"]);
 					Assert.Equal("TestOne", readyA[1]);
-					Assert.True(WaitFor(() => events.Contains("joined TestOne")));
+					Assert.True(TestClient.WaitFor(() => events.Contains("joined TestOne")));
 					Assert.Equal("started", events[0]);
 					Assert.Single(daemon.Games);
 
@@ -54,7 +46,7 @@ namespace NavyBattle.Tests
 					Hashtable told = a.Receive();
 					Assert.Equal("UserLeavingGame", told["MsgType"]);
 					Assert.Equal(1, told["Player"]);
-					Assert.True(WaitFor(() => events.Contains("ended")));
+					Assert.True(TestClient.WaitFor(() => events.Contains("ended")));
 					Assert.NotEqual(Guid.Empty, left);
 					Assert.Equal(joinedOne, left);
 					Assert.Empty(daemon.Games);

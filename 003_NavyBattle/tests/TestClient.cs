@@ -42,6 +42,15 @@ namespace NavyBattle.Tests
 			Assert.True(m_Sender.Send(msg.Hash));
 		}
 
+		/// <summary>Waits up to 10 seconds for a condition that another thread makes true.</summary>
+		public static bool WaitFor(Func<bool> condition)
+		{
+			DateTime until = DateTime.Now.AddSeconds(10);
+			while (!condition() && DateTime.Now < until)
+				Thread.Sleep(20);
+			return condition();
+		}
+
 		/// <summary>Waits for the daemon's AdminConnected and returns the player number it gives.</summary>
 		public int WaitConnected()
 		{

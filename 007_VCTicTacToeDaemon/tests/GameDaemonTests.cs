@@ -13,14 +13,6 @@ namespace VCTicTacToeDaemon.Tests
 	/// <summary>The TicTacToe daemon as the harness joins it, with test-harness clients.</summary>
 	public class GameDaemonTests
 	{
-		private static bool WaitFor(Func<bool> condition)
-		{
-			DateTime until = DateTime.Now.AddSeconds(10);
-			while (!condition() && DateTime.Now < until)
-				Thread.Sleep(20);
-			return condition();
-		}
-
 		/// <summary>Two clients connect and form a group; returns them once both are linked to players.</summary>
 		private static TestClient[] Group()
 		{
@@ -56,14 +48,14 @@ namespace VCTicTacToeDaemon.Tests
 				daemon.AllowNewGames = true;
 				TestClient[] players = Group();
 				clients.AddRange(players);
-				Assert.True(WaitFor(() => events.Count == 3));
+				Assert.True(TestClient.WaitFor(() => events.Count == 3));
 				Assert.Equal("started", events[0]);
 				Assert.Contains("joined 0 TestZero", events);
 				Assert.Contains("joined 1 TestOne", events);
 				Guid first = (Guid)new ArrayList(daemon.Games.Keys)[0];
 
 				players[1].Send(new Hashtable { { "Square", 4 } });
-				Assert.True(WaitFor(() => events.Contains("in 1 4")));
+				Assert.True(TestClient.WaitFor(() => events.Contains("in 1 4")));
 
 				daemon.EndGame(first);
 				daemon.EndGame(first);
@@ -72,7 +64,7 @@ namespace VCTicTacToeDaemon.Tests
 
 				clients.AddRange(Group());
 				clients.AddRange(Group());
-				Assert.True(WaitFor(() => daemon.Games.Count == 2));
+				Assert.True(TestClient.WaitFor(() => daemon.Games.Count == 2));
 				daemon.EndAllGames();
 				Assert.Empty(daemon.Games);
 				Assert.Equal(3, events.FindAll(e => e == "ended").Count);
