@@ -861,9 +861,9 @@ Public NotInheritable Class TGDaemonHarness
     End Sub
 
     ''' <summary>
-    ''' Returns the quoted value after Token in the whole command line, lowercased. Example:
-    ''' harness.exe DaemonFilePath="C:\Games\D" gives c:\games\d. An unquoted value shows an error,
-    ''' exits the application and returns Nothing.
+    ''' Returns the quoted value after Token (found without regard to case) in the whole command
+    ''' line, as typed. Example: harness.exe DaemonFilePath="C:\Games\D" gives C:\Games\D. An
+    ''' unquoted value shows an error, exits the application and returns Nothing.
     ''' </summary>
     Private Shared Function GetPathFromCommandLine(ByVal Token As String, ByVal bAllowDefault As Boolean, ByVal bPathOnly As Boolean) As String
         Token = Token.ToLower(CultureInfo.InvariantCulture)
@@ -872,7 +872,7 @@ Public NotInheritable Class TGDaemonHarness
         'See if path was part of command line
         If Environment.CommandLine.ToLower(CultureInfo.InvariantCulture).IndexOf(Token) >= 0 Then
             sTemp = Environment.CommandLine.ToLower(CultureInfo.InvariantCulture)
-            sTemp = sTemp.Substring(sTemp.IndexOf(Token) + Token.Length)
+            sTemp = Environment.CommandLine.Substring(sTemp.IndexOf(Token) + Token.Length)
             sTemp = sTemp.Trim
             ' now we have the path, or possibly "command line is"=C:\games or something
             If sTemp.StartsWith("=") Then
