@@ -69,7 +69,7 @@ Public Class FileTraceListener
             aw.Close()
         Catch e As Exception
             Dim strError As String = e.Message
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End Try
     End Sub
     Public Overrides Sub WriteLine(ByVal message As String)

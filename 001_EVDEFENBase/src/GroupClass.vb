@@ -112,14 +112,16 @@ Public Class GroupClass
         PlayersPlaying(PlayersPlaying.Length - 1) = playerId
       Case PlayerState.NotJoined
         If PlayersPlaying.Length = 1 Then
-          PlayersPlaying(0) = Guid.Empty
+          If PlayersPlaying(0).Equals(playerId) Then PlayersPlaying(0) = Guid.Empty
         Else
+          Dim found As Boolean = False
           For index As Integer = 0 To PlayersPlaying.Length - 1
             If PlayersPlaying(index).Equals(playerId) Then
               PlayersPlaying(index) = PlayersPlaying(PlayersPlaying.Length - 1)
+              found = True
             End If
           Next
-          ReDim Preserve PlayersPlaying(PlayersPlaying.Length - 2)
+          If found Then ReDim Preserve PlayersPlaying(PlayersPlaying.Length - 2)
 
         End If
     End Select
@@ -128,6 +130,8 @@ Public Class GroupClass
   Public ReadOnly Property PlayingCount() As Integer
     Get
       Dim Length As Integer
+      ' The empty placeholder slot of a group with nobody joined is no player.
+      If PlayersPlaying(0).Equals(Guid.Empty) Then Return 0
       Length = PlayersPlaying.Length
       Return Length
     End Get

@@ -118,12 +118,13 @@ Public Class LobbyItemClass
 
   Public Overridable Function GetHashCode(ByVal obj As Object) As Integer Implements IHashCodeProvider.GetHashCode
     Dim result As Integer = 0
-    result = CInt(Math.Pow(result, Id.GetHashCode))
-    result = CInt(Math.Pow(result, ParentId.GetHashCode))
-    result = CInt(Math.Pow(result, Name.GetHashCode))
-    result = CInt(Math.Pow(result, ImageIndex.GetHashCode))
-    result = CInt(Math.Pow(result, SelectedImageIndex))
-    result = CInt(Math.Pow(result, Type))
+    Dim item As LobbyItemClass = CType(obj, LobbyItemClass)
+    result = result Xor item.Id.GetHashCode
+    result = result Xor item.ParentId.GetHashCode
+    result = result Xor item.Name.GetHashCode
+    result = result Xor item.ImageIndex.GetHashCode
+    result = result Xor item.SelectedImageIndex
+    result = result Xor item.Type
     Return result
   End Function
 

@@ -87,8 +87,8 @@ Public Class NativeMethods
        ByVal hFile As IntPtr, _
        ByVal lpAttributes As IntPtr, _
        ByVal flProtect As Integer, _
-       ByVal dwMaximumSizeLow As Integer, _
        ByVal dwMaximumSizeHigh As Integer, _
+       ByVal dwMaximumSizeLow As Integer, _
        ByVal lpName As String) As IntPtr
 
     Friend Declare Auto Function OpenFileMapping Lib "kernel32" Alias "OpenFileMapping" ( _
@@ -161,6 +161,8 @@ Public Class NativeMethods
 
             sr.Close()
         Catch ex As Exception
+        Finally
+            If Not sr Is Nothing Then sr.Close()
         End Try
 
         GetPrivateProfileString = lpReturnedString.Length
@@ -179,24 +181,30 @@ Public Class NativeMethods
 
         sw = New StreamWriter(lpFileName, False)
         Dim lines As New StringReader(filecontents)
+        Dim found As Boolean = False
+        Try
 
-        'Now, go through each line and look for the keyname
-        line = lines.ReadLine
-        While Not line Is Nothing
-            Dim split() As String = line.Split("=".ToCharArray())
-
-            If split(0).Trim() = lpKeyName Then
-                'Write the value
-                Dim temp As Object = split(0).Trim() & " = " & lpString.Trim()
-                sw.WriteLine(temp)
-            Else
-                'Write the line given
-                sw.WriteLine(line)
-            End If
+            'Now, go through each line and look for the keyname
             line = lines.ReadLine
-        End While
+            While Not line Is Nothing
+                Dim split() As String = line.Split("=".ToCharArray())
 
-        sw.Close()
+                If split(0).Trim() = lpKeyName Then
+                    'Write the value
+                    Dim temp As Object = split(0).Trim() & " = " & lpString.Trim()
+                    sw.WriteLine(temp)
+                    found = True
+                Else
+                    'Write the line given
+                    sw.WriteLine(line)
+                End If
+                line = lines.ReadLine
+            End While
+            'A key not yet in the file is added at its end
+            If Not found Then sw.WriteLine(lpKeyName & " = " & lpString.Trim())
+        Finally
+            sw.Close()
+        End Try
         lines.Close()
 
         returnvalue = lpString.Trim().Length

@@ -91,22 +91,22 @@ Public Class PerformanceClass
     Return NativeMethods.QueryPerformanceFrequency(value)
   End Function
 
-  Shared Function QueryPerformanceSeconds() As Single
+  Shared Function QueryPerformanceSeconds() As Double
     Dim mc As Long
     QueryPerformanceCounter(mc)
     Dim mf As Long
     QueryPerformanceFrequency(mf)
 
-    Return CSng(mc) / CSng(mf)
+    Return CDbl(mc) / CDbl(mf)
   End Function
 
-  Shared Function QueryPerformanceMilliseconds() As Single
+  Shared Function QueryPerformanceMilliseconds() As Double
     Dim mc As Long
     QueryPerformanceCounter(mc)
     Dim mf As Long
     QueryPerformanceFrequency(mf)
 
-    Return CSng(mc) * 1000.0 / CSng(mf)
+    Return CDbl(mc) * 1000.0 / CDbl(mf)
   End Function
   Shared Function QueryPerformanceCount() As Long
     Dim mc As Long

@@ -134,9 +134,9 @@ Public Class PersonClass
     Public Overridable Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements System.Runtime.Serialization.ISerializable.GetObjectData
         info.AddValue("id", Id, Id.GetType())
         info.AddValue("parentID", ParentId, ParentId.GetType())
-        info.AddValue("Nick", Nick, Nick.GetType())
-        info.AddValue("AccountName", AccountName, AccountName.GetType())
-        info.AddValue("Location", Location, Location.GetType())
+        info.AddValue("Nick", Nick, GetType(String))
+        info.AddValue("AccountName", AccountName, GetType(String))
+        info.AddValue("Location", Location, GetType(String))
         info.AddValue("Status", Status, Status.GetType())
         info.AddValue("Presence", Presence, Presence.GetType())
     End Sub

@@ -112,6 +112,7 @@ Public Class RtfClass
     Private Shared Function BuildFragment(ByVal text As String, ByVal c As RtfColor, ByVal indent As Integer) As String
         Dim substring As String = text
         substring = substring.Replace("\", "\\")        'this line MUST come before the next line which introduces \par
+        substring = substring.Replace("{", "\{").Replace("}", "\}")
         substring = substring.Replace(vbCrLf, rtfCrLf)
         If c <> RtfColor.None Then
             substring = "\cf" & c & " " & substring & "\cf0"

@@ -92,6 +92,7 @@ Public Class TGMsgClass
 
     Private Shared Function GetMsgFromUnsignedString(ByVal data As String) As TGMsgClass
         Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        bf.Binder = New TGSerializationBinder()
         Dim ms As New MemoryStream
         Dim buffer() As Byte = Convert.FromBase64String(data)
         Dim h As Hashtable
@@ -300,6 +301,7 @@ Public Class TGMsgClass
                     'deserialialize to pull out the fields in the hashtable
                     Dim ba() As Byte = CType(de.Value, Byte())
                     Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+                    bf.Binder = New TGSerializationBinder()
                     Dim ms As New MemoryStream(ba)
                     Dim h As Hashtable = CType(bf.Deserialize(ms), Hashtable)
 
@@ -393,6 +395,7 @@ Public NotInheritable Class TGPrivateMsgClass
     <Remarks("The string will be decrypted using our TripleDes encryption library.")>
     Public Function GetMsgFromString(ByVal data As String) As TGMsgClass
         Dim bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        bf.Binder = New TGSerializationBinder()
         Dim ms As New MemoryStream
 
         Dim unCrypted As Object = crypt.Decrypt(data)

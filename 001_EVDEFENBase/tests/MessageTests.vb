@@ -18,6 +18,13 @@ Public Class MessageTests
     End Sub
 
     <Fact>
+    Public Sub OnlyPlainDataIsBuiltFromAMessage()
+        Dim msg As TGMsgClass = Sample()
+        msg.Add("Version", New Version(1, 2))
+        Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() TGMsgClass.GetMsgFromString(msg.GetStringFromMsg()))
+    End Sub
+
+    <Fact>
     Public Sub TamperedStringIsRefused()
         Dim s As String = Sample().GetStringFromMsg()
         Dim tampered As String = s.Substring(0, 20) & If(s(20) = "A"c, "B", "A") & s.Substring(21)
@@ -55,6 +62,11 @@ Public Class MessageTests
         Dim dump As String = msg.Dump()
         Assert.Contains("HashTable (1 items)", dump)
         Assert.Contains("Move", dump)
+
+        ms = New MemoryStream()
+        bf.Serialize(ms, New Hashtable From {{"Version", New Version(1, 2)}})
+        msg("Data") = ms.ToArray()
+        Assert.DoesNotContain("Version", msg.Dump())
     End Sub
 End Class
 

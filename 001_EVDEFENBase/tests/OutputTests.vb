@@ -2,14 +2,14 @@ Public Class OutputTests
     <Fact>
     Public Sub RtfHoldsColouredIndentedFragmentsInOrder()
         Dim rtf As New RtfClass()
-        rtf.AppendToRtf("second", RtfClass.RtfColor.DarkRed)
+        rtf.AppendToRtf("second {braced}", RtfClass.RtfColor.DarkRed)
         rtf.Indent = 2
         rtf.PrependToRtf("first\x" & vbCrLf & "more", RtfClass.RtfColor.Blue, RtfClass.RtfFont.CourierNew, 10)
         Dim s As String = rtf.RtfString
         Assert.StartsWith("{\rtf1\ansi\deff0{\fonttbl", s)
         Assert.EndsWith("\par}", s)
         Dim first As Integer = s.IndexOf("\f1\fs20 \li30\cf2 first\\x\par more\cf0")
-        Dim second As Integer = s.IndexOf("\li0\cf6 second\cf0")
+        Dim second As Integer = s.IndexOf("\li0\cf6 second \{braced\}\cf0")
         Assert.True(first > 0, s)
         Assert.True(second > first, s)
         Assert.Equal(Drawing.Color.FromArgb(0, 128, 0), RtfClass.GetColor(RtfClass.RtfColor.DarkGreen))
@@ -40,6 +40,11 @@ Public Class OutputTests
         NativeMethods.WritePrivateProfileString("Section", "NumPlayers", " 4 ", path)
         NativeMethods.GetPrivateProfileString("Section", "NumPlayers", "-1", value, path)
         Assert.Equal("4", value)
+        NativeMethods.GetPrivateProfileString("Section", "Name", "", value, path)
+        Assert.Equal("abc", value)
+        NativeMethods.WritePrivateProfileString("Section", "NewKey", "5", path)
+        NativeMethods.GetPrivateProfileString("Section", "NewKey", "-1", value, path)
+        Assert.Equal("5", value)
         NativeMethods.GetPrivateProfileString("Section", "Name", "", value, path)
         Assert.Equal("abc", value)
         File.Delete(path)

@@ -65,6 +65,7 @@ Public Class PeopleTests
         Assert.Equal("here", back.Location)
         Assert.Equal(PersonClass.UserStatus.PendingIn, back.Status)
         Assert.Equal(PersonClass.UserPresence.Away, back.Presence)
+        Assert.Null(RoundTrip(New PersonClass()).Nick)
     End Sub
 
     <Fact>
@@ -94,5 +95,8 @@ Public Class PeopleTests
         Assert.Equal(CByte(2), back.ImageIndex)
         Assert.Equal(CByte(3), back.SelectedImageIndex)
         Assert.Equal(LobbyItemClass.ItemType.Game, back.Type)
+        Assert.Equal(item.GetHashCode(item), back.GetHashCode(back))
+        back.Id = Guid.NewGuid()
+        Assert.NotEqual(item.GetHashCode(item), item.GetHashCode(back))
     End Sub
 End Class

@@ -2,7 +2,21 @@ Imports EVDEFEN.Base.SharedMemory
 
 ''' <summary>The second process of the cross-process tests: sends numbered messages to a queue.</summary>
 Public Module QueuePeer
+    ''' <summary>A sender that takes the queue's lock and keeps it, so the peer exits holding it.</summary>
+    Private Class LockHolder
+        Inherits SharedMemClass
+
+        Public Sub New(ByVal name As String)
+            MyBase.New(name)
+        End Sub
+
+        Public Function Hold() As Boolean
+            Return Lock()
+        End Function
+    End Class
+
     Public Function Main(ByVal args() As String) As Integer
+        If args(1) = "hold" Then Return If(New LockHolder(args(0)).Hold(), 0, 3)
         Dim err As MemClass.ExpectedErrorTypes
         Dim sender As SharedMemClass = SharedMemClass.MakeSender(args(0), err)
         If sender Is Nothing Then Return 2
@@ -25,6 +39,15 @@ Public Class SharedMemoryTests
             If data IsNot Nothing Then into.Add(data)
         Loop While more
         Return into.Count
+    End Function
+
+    ''' <summary>Runs the second process: "hold" takes the lock and exits holding it, a number sends that many messages.</summary>
+    Private Shared Function RunPeer(ByVal name As String, ByVal what As String) As Integer
+        Dim peer As Process = Process.Start(New ProcessStartInfo("mono",
+            """" & GetType(QueuePeer).Assembly.Location & """ " & name & " " & what) With {.UseShellExecute = False})
+        If peer.WaitForExit(15000) Then Return peer.ExitCode
+        peer.Kill()
+        Return -1
     End Function
 
     <Fact>
@@ -80,6 +103,52 @@ Public Class SharedMemoryTests
     End Sub
 
     <Fact>
+    Public Sub ARefusedMessageIsNotBuiltAndTheQueueGoesOn()
+        Dim name As String = "q" & Guid.NewGuid().ToString("N")
+        Dim err As MemClass.ExpectedErrorTypes
+        Dim listener As SharedMemClass = SharedMemClass.MakeListener(2048, name, err)
+        Dim sender As SharedMemClass = SharedMemClass.MakeSender(name, err)
+        Assert.True(sender.Send(New Hashtable From {{"Version", New Version(1, 2)}}))
+        Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() listener.ReceiveQueueData(Nothing))
+        Assert.Equal(0, RunPeer(name, "3"))
+        Dim got As New List(Of Hashtable)
+        Assert.Equal(3, Drain(listener, got))
+        sender.Dispose()
+        listener.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub TheQueueGoesOnAfterAProcessDiesHoldingItsLock()
+        Dim name As String = "q" & Guid.NewGuid().ToString("N")
+        Dim err As MemClass.ExpectedErrorTypes
+        Dim listener As SharedMemClass = SharedMemClass.MakeListener(2048, name, err)
+        Dim got As New List(Of Hashtable)
+
+        ' A sender that meets the dead holder's lock gives up and gives the lock back.
+        Assert.Equal(0, RunPeer(name, "hold"))
+        Assert.Null(SharedMemClass.MakeSender(name, err))
+        Assert.Equal(0, RunPeer(name, "1"))
+        Assert.Equal(1, Drain(listener, got))
+
+        ' So does a send.
+        Dim sender As SharedMemClass = SharedMemClass.MakeSender(name, err)
+        Assert.Equal(0, RunPeer(name, "hold"))
+        Assert.False(sender.Send(New Hashtable From {{"A", 1}}))
+        Assert.Equal(0, RunPeer(name, "1"))
+        Assert.Equal(2, Drain(listener, got))
+
+        ' A listener made again over the dead holder's lock takes it and serves.
+        Assert.Equal(0, RunPeer(name, "hold"))
+        listener.Dispose()
+        listener = SharedMemClass.MakeListener(2048, name, err)
+        Assert.NotNull(listener)
+        Assert.Equal(0, RunPeer(name, "1"))
+        Assert.Equal(3, Drain(listener, got))
+        listener.Dispose()
+        sender.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub ASenderNeedsALiveListener()
         Dim name As String = "q" & Guid.NewGuid().ToString("N")
         Dim err As MemClass.ExpectedErrorTypes
@@ -105,5 +174,8 @@ Public Class SharedMemoryTests
         Assert.Equal(1L, m.NumberTimesExecuted)
         Assert.True(m.TotalTimeAccumulated / perf.Frequency >= 0.015)
         Assert.Throws(Of TGException)(Sub() perf.StopMeasurement("never started"))
+        Dim before As Double = PerformanceClass.QueryPerformanceCount() * 1000.0 / PerformanceClass.QueryPerformanceFreq()
+        Dim now As Double = PerformanceClass.QueryPerformanceMilliseconds()
+        Assert.InRange(now, before, PerformanceClass.QueryPerformanceCount() * 1000.0 / PerformanceClass.QueryPerformanceFreq())
     End Sub
 End Class

@@ -22,8 +22,8 @@ Module ClientInfoModule
                     Case 0
                         OS = "Windows 95"
                     Case 10
-                        Select Case Version.Version.Revision.ToString()
-                            Case "2222A"
+                        Select Case Version.Version.Build
+                            Case 2222
                                 OS = "Windows 98 Second Edition"
                             Case Else
                                 OS = "Windows 98"
@@ -43,6 +43,8 @@ Module ClientInfoModule
                         Else
                             OS = "Windows XP"
                         End If
+                    Case Else
+                        OS = Version.VersionString
                 End Select
         End Select
         Return OS
@@ -63,43 +65,47 @@ Module ClientInfoModule
             End If
 
             Dim bformatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            bformatter.Binder = New TGSerializationBinder()
             Dim stream As New System.IO.FileStream(PrefsFile, System.IO.FileMode.Open)
-
-            If ret Is Nothing Then
-                Try
-                    result = bformatter.Deserialize(stream)
-                Catch eNull As System.ArgumentNullException
-                    ret = "Could not Retrieve Account, gui.prefs could not be Deserialized. The serializationStream is a null reference"
-                Catch eArg As System.ArgumentException
-                    ret = "Could not Retrieve Account, gui.prefs could not be Deserialized. ArgumentException"
-                Catch eSer As System.Runtime.Serialization.SerializationException
-                    ret = "Could not Retrieve Account, gui.prefs could not be Deserialized"
-                Catch eSec As System.Security.SecurityException
-                    ret = "Could not Retrieve Account, gui.prefs could not be Deserialized. The caller does not have the required permission"
-                End Try
-
+            Try
                 If ret Is Nothing Then
-                    If result.GetType Is GetType(Hashtable) Then
-                        Dim hash As Hashtable = CType(result, Hashtable)
-                        If hash.Contains("LoginData") Then
-                            Dim loginhash As Hashtable = CType(hash.Item("LoginData"), Hashtable)
-                            If loginhash.Contains("Name") Then
-                                ret = loginhash.Item("Name").ToString
+                    Try
+                        result = bformatter.Deserialize(stream)
+                    Catch eNull As System.ArgumentNullException
+                        ret = "Could not Retrieve Account, gui.prefs could not be Deserialized. The serializationStream is a null reference"
+                    Catch eArg As System.ArgumentException
+                        ret = "Could not Retrieve Account, gui.prefs could not be Deserialized. ArgumentException"
+                    Catch eSer As System.Runtime.Serialization.SerializationException
+                        ret = "Could not Retrieve Account, gui.prefs could not be Deserialized"
+                    Catch eSec As System.Security.SecurityException
+                        ret = "Could not Retrieve Account, gui.prefs could not be Deserialized. The caller does not have the required permission"
+                    End Try
+
+                    If ret Is Nothing Then
+                        If result.GetType Is GetType(Hashtable) Then
+                            Dim hash As Hashtable = CType(result, Hashtable)
+                            If hash.Contains("LoginData") Then
+                                Dim loginhash As Hashtable = CType(hash.Item("LoginData"), Hashtable)
+                                If loginhash.Contains("Name") Then
+                                    ret = loginhash.Item("Name").ToString
+                                Else
+                                    ret = "Could not Retrieve Account, missing 'Name' in LoginData"
+                                End If
                             Else
-                                ret = "Could not Retrieve Account, missing 'Name' in LoginData"
+                                ret = "Could not Retrieve Account, missing 'LoginData' in gui.prefs"
                             End If
                         Else
-                            ret = "Could not Retrieve Account, missing 'LoginData' in gui.prefs"
+                            ret = "Could not Retrieve Account, gui.prefs didn't contain a hashtable"
                         End If
-                    Else
-                        ret = "Could not Retrieve Account, gui.prefs didn't contain a hashtable"
                     End If
                 End If
-            End If
 
-            If stream IsNot Nothing Then
+                If stream IsNot Nothing Then
+                    stream.Close()
+                End If
+            Finally
                 stream.Close()
-            End If
+            End Try
         Catch
             ret = "Could not Retrieve Account, gui.prefs could not be opened"
         End Try

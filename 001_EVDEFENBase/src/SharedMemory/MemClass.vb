@@ -96,14 +96,21 @@ Public Class MemClass
         'Need to add this test otherwise I could delete an outer shared mem that is in use!
         waitResult = NativeMethods.WaitForSingleObject(dataMutex, 1000)
         If waitResult = WAIT_TIMEOUT Then 'Failed, none owner of mutex still holds it after 1 second
+          NativeMethods.CloseHandle(dataMutex)
           Exit Sub
         ElseIf waitResult <> 0 Then
           If waitResult = WAIT_ABANDONED_0 Then
-            waitResult = NativeMethods.WaitForSingleObject(mDataMutex, 1000) 'Need to wait for mm as well (The mm is  a reflection of the mutex being released)
+            waitResult = NativeMethods.WaitForSingleObject(dataMutex, 1000) 'Need to wait for mm as well (The mm is  a reflection of the mutex being released)
             If waitResult = WAIT_ABANDONED_0 Or waitResult = WAIT_TIMEOUT Or waitResult = WAIT_FAILED Then
+              NativeMethods.ReleaseMutex(dataMutex)
+              NativeMethods.CloseHandle(dataMutex)
               Exit Sub
             End If
+            ' The abandoned wait already took the mutex, so the second wait took it twice: one
+            ' hold is given back, leaving the one that lock_depth = 1 records.
+            NativeMethods.ReleaseMutex(dataMutex)
           ElseIf waitResult = WAIT_FAILED Then
+            NativeMethods.CloseHandle(dataMutex)
             Exit Sub
           End If
         End If
@@ -188,6 +195,7 @@ Public Class MemClass
       mSize = 4
       mSize = internalReadHeaderInt(0)
       If mSize <> size Then
+        NativeMethods.UnmapViewOfFile(mp)
         NativeMethods.CloseHandle(mMapping)
         NativeMethods.ReleaseMutex(dataMutex)
         NativeMethods.CloseHandle(dataMutex)
@@ -206,10 +214,14 @@ Public Class MemClass
       mKillListenerEvent = NativeMethods.OpenEvent(SYNCHRONIZE, False, name & "_END")
       'Need to check the event exists and it's not signaled
       Dim waitRes As Integer = NativeMethods.WaitForSingleObject(mKillListenerEvent, 0)
+      If waitRes <> WAIT_TIMEOUT Then NativeMethods.CloseHandle(mKillListenerEvent)
       If waitRes <> WAIT_TIMEOUT Then mKillListenerEvent = Nothing
     End If
     If mKillListenerEvent.Equals(IntPtr.Zero) Then 'LastError should equal 5, ERROR_ACCESS_DENIED
+      NativeMethods.UnmapViewOfFile(mp)
+      mp = IntPtr.Zero
       NativeMethods.CloseHandle(mMapping)
+      mMapping = IntPtr.Zero
       If mMeOwner Then NativeMethods.ReleaseMutex(dataMutex)
       NativeMethods.CloseHandle(dataMutex)
       NativeMethods.CloseHandle(dataEvent)
@@ -246,6 +258,7 @@ Public Class MemClass
         End If
       End If
       If waitResult = WAIT_ABANDONED_0 Then
+        NativeMethods.ReleaseMutex(mDataMutex)
         Exit Sub
       End If
       lock_depth += 1
@@ -254,6 +267,7 @@ Public Class MemClass
       mSize = internalReadHeaderInt(0)
       ' A block of 4 bytes or less would leave no room for data after the header.
       If mSize <= 4 Then
+        Dispose()
         Throw New TGException("NuMemClass.vb: New(): Read Mem size failed. returned " & CStr(mSize))
       End If
 
@@ -407,6 +421,7 @@ Public Class MemClass
     If waitResult = WAIT_TIMEOUT Then
       Return False 'Want to abort, this can happen when managed and scxslib dll threads call shared mems at the same time
     ElseIf waitResult = WAIT_ABANDONED_0 Then
+      NativeMethods.ReleaseMutex(mDataMutex)
       Return False 'Want to abort,This can happen when the owning app closes the shared mem, as we have no way of checking if the mem has been closed if this thread swaps after the shared mem is closed (although I don't check for an owned mem here).
     End If
     lock_depth += 1

@@ -78,6 +78,7 @@ Namespace SharedMemory
                     UnLock()
                     Return False
                 Else
+                    UnLock()
                     Throw New EVDEFEN.Base.TGException("NuSharedMemClass.vb: " & "RecieveQueueData()" & ": " & "Failed to Read. LastErr=" + LastError.ToString)
                 End If
             End If
@@ -86,10 +87,18 @@ Namespace SharedMemory
             Dim res As MemoryStream = New MemoryStream
             Dim bFormatter As System.Runtime.Serialization.Formatters.Binary.BinaryFormatter = _
                 New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+            bFormatter.Binder = New TGSerializationBinder()
 
             res.Write(tmp, 0, tmp.Length)
             res.Position = 0
-            data = CType(bFormatter.Deserialize(res), Hashtable)
+            Try
+                data = CType(bFormatter.Deserialize(res), Hashtable)
+            Catch
+                ' The message is already taken off the queue: the lock is released so the queue
+                ' goes on for the next message.
+                UnLock()
+                Throw
+            End Try
 
             Dim ret As Boolean = GetUsedSpace() > 0
             UnLock()
