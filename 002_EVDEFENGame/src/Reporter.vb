@@ -32,7 +32,7 @@ Public Module Reporter
         e = o
         Dim s As String = ""
 
-        If o.GetType() Is GetType(Exception) Then
+        If TypeOf o Is Exception Then
             s = s + "Exception = " + e.GetType().ToString() + vbNewLine
             s = s + "Message = " + e.Message + vbNewLine
             s = s + "FullText = " + e.ToString() + vbNewLine
@@ -60,8 +60,11 @@ Public Module Reporter
                 regKeyClient = regKeyTG.OpenSubKey("Client")
                 If Not (regKeyClient Is Nothing) Then
                     RootPath = regKeyClient.GetValue("RootPath")
+                    regKeyClient.Close()
                 End If
+                regKeyTG.Close()
             End If
+            regKey.Close()
         End If
 
         'Else, assume we're running in the root directory of the game
@@ -153,16 +156,19 @@ Public Module Reporter
         'if our stream writer is available, dump our data there
         If Not (w Is Nothing) Then
             Dim seperator As String = " || "
-            w.WriteLine("<error>")
-            w.WriteLine("Now = " + Now().ToString() _
-                + seperator + "User = " + GetAccount() _
-                + seperator + "GUIDc = " + GetGuidc() _
-                + seperator + "OSVer = " + GetOS() _
-                + seperator + "AppName = " + GetAppName() _
-                + seperator + "AppVer = " + GetAppVersion())
-            w.WriteLine(message)
-            w.WriteLine("<\error>")
-            w.Close()
+            Try
+                w.WriteLine("<error>")
+                w.WriteLine("Now = " + Now().ToString() _
+                    + seperator + "User = " + GetAccount() _
+                    + seperator + "GUIDc = " + GetGuidc() _
+                    + seperator + "OSVer = " + GetOS() _
+                    + seperator + "AppName = " + GetAppName() _
+                    + seperator + "AppVer = " + GetAppVersion())
+                w.WriteLine(message)
+                w.WriteLine("<\error>")
+            Finally
+                w.Close()
+            End Try
         End If
     End Sub
 
@@ -187,8 +193,8 @@ Public Module Reporter
                         osString = "Windows 95"
                     Case 10
                         Dim YikesVariableName As Integer
-                        YikesVariableName = osInfo.Version.Revision
-                        If YikesVariableName.ToString() = "2222A" Then
+                        YikesVariableName = osInfo.Version.Build
+                        If YikesVariableName = 2222 Then
                             osString = "Windows 98 Second Edition"
                         Else
                             osString = "Windows 98"
@@ -211,6 +217,8 @@ Public Module Reporter
                         Else
                             osString = "Windows XP"
                         End If
+                    Case Else
+                        osString = osInfo.VersionString
 
                 End Select
         End Select
@@ -219,6 +227,7 @@ Public Module Reporter
     End Function
 
     Private Function GetAccount() As String
+        Dim fs As IO.Stream = Nothing
         Try
             'Get the application data folder
             Dim filePath As String = Application.LocalUserAppDataPath
@@ -231,7 +240,8 @@ Public Module Reporter
                 Return "Could not Retrieve Account, gui.prefs does not exist in: " + name
             End If
             Dim bf As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
-            Dim fs As IO.Stream = New FileStream(name, FileMode.Open)
+            bf.Binder = New EVDEFEN.Base.TGSerializationBinder()
+            fs = New FileStream(name, FileMode.Open)
 
             Dim deserializedData As Object = Nothing
             Try
@@ -278,6 +288,7 @@ Public Module Reporter
 
             End If
         Catch e As Exception
+            If fs IsNot Nothing Then fs.Close()
             Return "Could not Retrieve Account, gui.prefs could not be opened"
         End Try
     End Function
@@ -295,6 +306,7 @@ Public Module Reporter
         End If
 
         Dim bf As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+        bf.Binder = New EVDEFEN.Base.TGSerializationBinder()
         Dim fs As IO.Stream
 
         Try
@@ -322,6 +334,9 @@ Public Module Reporter
 
             fs.Close()
             Return "Could not Retrieve Account, gui.prefs could not be Deserialized. The caller does not have the required permission"
+        Catch e As Exception
+            fs.Close()
+            Return "Could not Retrieve GUIDc, comm.prefs could not be Deserialized"
         End Try
 
         If deserializedData.GetType() IsNot GetType(Hashtable) Then

@@ -236,6 +236,7 @@ Public Sub Start(<Description(1, "Specifies the size of the Recieving Queue in b
                     Dim dataRaw() As Byte = CType(msg("Data"), Byte())
                     Dim stm As New MemoryStream
                     Dim bf As New BinaryFormatter
+                    bf.Binder = New TGSerializationBinder()
                     stm.Write(dataRaw, 0, dataRaw.Length)
                     stm.Position = 0
                     Dim dataHash As Hashtable = CType(bf.Deserialize(stm), Hashtable)
