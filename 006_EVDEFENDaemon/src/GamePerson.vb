@@ -233,8 +233,8 @@ Public Class GamePerson
         If info Is Nothing Then Throw New ArgumentNullException("info")
 
         info.AddValue("Id", Id, Id.GetType)
-        ' Nick must not be Nothing here, because its type is taken from the value.
-        info.AddValue("Nick", Nick, Nick.GetType)
+        ' The type is given directly, so a Nothing nick can still be written.
+        info.AddValue("Nick", Nick, GetType(String))
         ' The type is given directly, so a Nothing account name can still be written.
         info.AddValue("AccountName", Account, GetType(String))
         info.AddValue("PlayerNumber", PlayerNumber, PlayerNumber.GetType)

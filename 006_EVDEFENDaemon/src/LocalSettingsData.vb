@@ -10,16 +10,15 @@ Imports System.Threading
 ''' Only the fields of the object's own runtime type are read and written. Each field is stored as
 ''' one key/value pair.
 ''' </summary>
-<EVDEFEN.Base.Description(0, "You can use inheritance to load and save user-specific information by defining a class that inherits from the Preferences type. The Load() method reads an XML file stored in a folder under 'C:\Documents and Settings\username' and assigns all values to the class's fields.")> Public NotInheritable Class LocalSettingsData
+<EVDEFEN.Base.Description(0, "You can use inheritance to load and save user-specific information by defining a class that inherits from the Preferences type. The Load() method reads an XML file stored in a folder under 'C:\Documents and Settings\username' and assigns all values to the class's fields.")> Public Class LocalSettingsData
 
    ''' <summary>
    ''' Load all values from an XML file stored under "C:/Documents and Settings/user_login/Local Settings/Application Data"
    ''' </summary>
    Public Sub Load()
-      ' Values are parsed with the current UI culture, and Save formats them with ToString under
-      ' the current culture. A file saved under one culture can fail to parse under another, for
-      ' example "1,5" versus "1.5".
-      Dim culture As CultureInfo = Thread.CurrentThread.CurrentUICulture
+      ' Values are parsed with the current culture, the one Save formats them with through
+      ' ToString.
+      Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
       'Exit if the file does not exist
       If (Not File.Exists(GetFileName)) Then Exit Sub
       'Load the XML document

@@ -13,6 +13,10 @@ Public NotInheritable Class Log
     ''' with the parameterless constructor must be given a Name first.
     ''' </summary>
     Private logFolderName As String = ""
+    ''' <summary>
+    ''' Serializes every write of every Log, since FreeFile hands out process-wide file numbers.
+    ''' </summary>
+    Private Shared ReadOnly WriteLock As New Object
     Private DateString As String
 
     ''' <summary>
@@ -34,7 +38,7 @@ Public NotInheritable Class Log
             logFolderName = value
             Try
                 ' DatePart below reads the date parts back out of this formatted string.
-                Dim tempDateString As String = Now.ToString(Thread.CurrentThread.CurrentUICulture)
+                Dim tempDateString As String = Now.ToString(Thread.CurrentThread.CurrentCulture)
                 ' The folder stamp is yymmdd: a two-digit year, then the month and day padded,
                 ' so month 7 and day 3 give "0703" after the year.
                 DateString = Right(DatePart("yyyy", tempDateString), 2) & _
@@ -76,22 +80,21 @@ Public NotInheritable Class Log
     <Description(1, "This method adds text lines to our custom log file (flat text file).")> _
     Public Sub Write(ByVal textMessage As String)
 
-        ' Calls serialize on the folder-name string held at the moment of the call.
-        SyncLock logFolderName
+        SyncLock WriteLock
 
             If logFolderName.Length = 0 Then
                 Throw New TGException("Log.vb: Write Exception You must specify a log file name.")
             End If
 
             'Concatenate the name with the filename
-            Dim sFileName As String = logFolderName & "\" & DateString & "\" & logFolderName & "-" & DateString & "-" & PadNumber(DatePart("h", Now)) & ".txt"
+            Dim sFileName As String = logFolderName & "\" & DateString & "\" & IO.Path.GetFileName(logFolderName) & "-" & DateString & "-" & PadNumber(DatePart("h", Now)) & ".txt"
             ' The path above gives one text file per hour, folder\yymmdd\folder-yymmdd-hh.txt,
             ' with hour 9 written as 09. The hour comes from the clock and the day from
             ' DateString.
             Dim FileNum As Integer = FreeFile()
 
             Try
-                Dim tempString As String = Now.ToString(Thread.CurrentThread.CurrentUICulture)
+                Dim tempString As String = Now.ToString(Thread.CurrentThread.CurrentCulture)
                 ' The line header holds only minutes and seconds, e.g. 05:09, because the hour
                 ' is already in the file name.
                 Dim temporalMessageHeader As String = PadNumber(DatePart("n", tempString)) & ":" & PadNumber(DatePart("s", tempString))
@@ -137,15 +140,14 @@ Public NotInheritable Class Log
 
         ' This shares Write's lock, so text and binary writes on one instance never run at the
         ' same time.
-        SyncLock logFolderName
+        SyncLock WriteLock
 
             'Concatenate the name with the filename
-            Dim sFileName As String = logFolderName & "\" & DateString & "\" & logFolderName & "-" & DateString & "-" & PadNumber(DatePart("h", Now)) & ".dat"
+            Dim sFileName As String = logFolderName & "\" & DateString & "\" & IO.Path.GetFileName(logFolderName) & "-" & DateString & "-" & PadNumber(DatePart("h", Now)) & ".dat"
 
-            ' The file is opened outside the Try, so a failure to open reaches the caller. The
-            ' stream starts at offset 0, so a second save in the same hour writes from the
-            ' start of the existing .dat file, not after it.
-            Dim binFile As IO.FileStream = New System.IO.FileStream(sFileName, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+            ' The file is opened outside the Try, so a failure to open reaches the caller. A
+            ' second save in the same hour is added after the first.
+            Dim binFile As IO.FileStream = New System.IO.FileStream(sFileName, IO.FileMode.Append, IO.FileAccess.Write)
 
             Try
                 ' Only a TGMsgClass works here. Any other object fails at this conversion or

@@ -34,6 +34,11 @@ Public NotInheritable Class NodeConnection
 
     Private nodeQ As MessageQueue
     Private Enabled As Boolean
+    ''' <summary>
+    ''' True while OnReceiveQ runs. A handler that disables and enables the connection then leaves
+    ''' the next receive to OnReceiveQ, so only one receive loop runs.
+    ''' </summary>
+    Private InReceive As Boolean
     Private useTransactions As Boolean
     Private Disposed As Boolean
 
@@ -117,9 +122,8 @@ Public NotInheritable Class NodeConnection
         TypeOfServer = connectionType
         Me.useTransactions = transactional
 
-        ' Connect reports and swallows its own MessageQueueException, so this catch sees only
-        ' a failure to create the MessageQueue object. A queue that could not be set up still
-        ' yields a constructed instance.
+        ' Connect reports its own MessageQueueException and passes it on, so a queue that could
+        ' not be set up yields no instance.
         Try
             nodeQ = New MessageQueue
             Connect()
@@ -210,8 +214,8 @@ Public NotInheritable Class NodeConnection
             nodeQ.Formatter = New XmlMessageFormatter(New [Type]() {GetType(String)})
 
         Catch e As MessageQueueException
-            ' Setup errors are only reported, and the constructor still completes.
             TGWriteLine("NodeConnection.vb: Exception: Connect " & e.Message)
+            Throw
         End Try
     End Sub
 
@@ -225,7 +229,7 @@ Public NotInheritable Class NodeConnection
         If Not CBool(IsEnabled) Then
             Try
                 AddHandler nodeQ.ReceiveCompleted, AddressOf OnReceiveQ
-                nodeQ.BeginReceive()
+                If Not InReceive Then nodeQ.BeginReceive()
                 ' This is set only after BeginReceive succeeds, so a failed start leaves the
                 ' connection disabled and Enable can be called again.
                 Enabled = True
@@ -243,8 +247,9 @@ Public NotInheritable Class NodeConnection
     Public Sub Disable()
         If CBool(IsEnabled) Then
             Try
-                ' Only the handler is removed. An outstanding BeginReceive is not cancelled,
-                ' and a later Enable issues another BeginReceive.
+                ' The outstanding BeginReceive is ended with the queue's Close, so no message
+                ' is taken while no handler listens, and a later Enable starts the only receive.
+                nodeQ.Close()
                 RemoveHandler nodeQ.ReceiveCompleted, AddressOf OnReceiveQ
                 Enabled = False
             Catch e As MessageQueueException
@@ -260,6 +265,7 @@ Public NotInheritable Class NodeConnection
     ''' <param name="e"></param>
     ''' <param name="q"></param>
     Private Sub OnReceiveQ(ByVal e As Object, ByVal q As ReceiveCompletedEventArgs)
+        InReceive = True
         Try
             Dim latestMsg As Message = nodeQ.EndReceive(q.AsyncResult)
             ' The body is read as a string, matching the formatter set in Connect and the raw
@@ -275,15 +281,20 @@ Public NotInheritable Class NodeConnection
                 RaiseEvent MsgReceivedEvent(e, New MsgReceivedEventArgs(msg, CStr(latestMsg.Body)))
             End If
             ' This restarts the receive cycle. If this call or EndReceive throws a
-            ' MessageQueueException, it is reported and no further receive is started.
-            nodeQ.BeginReceive()
+            ' MessageQueueException, it is reported and no further receive is started. A handler
+            ' that disabled the connection stops it here.
+            If Enabled Then nodeQ.BeginReceive()
         Catch e1 As MessageQueueException
             TGWriteLine("NodeConnection.vb: Exception: OnReceiveQ " & e1.Message)
+            ' Disabled, so that Enable can start receiving again.
+            Disable()
         Catch e2 As Exception
             TGWriteLine("NodeConnection.vb: Exception: OnReceiveQ " & e2.Message)
-            ' Other errors are rethrown on the completion callback, and no further receive is
-            ' started.
-            Throw
+            ' Other errors, a message that does not parse or a handler that throws, cost only
+            ' that message: the next receive is started.
+            If Enabled Then nodeQ.BeginReceive()
+        Finally
+            InReceive = False
         End Try
     End Sub
 
@@ -356,14 +367,17 @@ Public NotInheritable Class NodeConnection
             ' A new queue object is opened and closed for every message.
             Dim q As New MessageQueue(qname)
             Dim raw As String = message.GetStringFromMsg
-            ' The transactional choice made for this node's own queue also decides whether
-            ' outgoing sends use a single-message transaction.
-            If useTransactions Then
-                q.Send(raw, MessageQueueTransactionType.Single)
-            Else
-                q.Send(raw)
-            End If
-            q.Close()
+            Try
+                ' The transactional choice made for this node's own queue also decides whether
+                ' outgoing sends use a single-message transaction.
+                If useTransactions Then
+                    q.Send(raw, MessageQueueTransactionType.Single)
+                Else
+                    q.Send(raw)
+                End If
+            Finally
+                q.Close()
+            End Try
 
             TGWriteLine("NodeConnection.vb: Sent " & CStr(raw.Length) & " chars to '" & qname & "'")
         Catch e As MessageQueueException

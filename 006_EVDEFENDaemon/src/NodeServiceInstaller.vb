@@ -182,6 +182,8 @@ Public Class NodeServiceInstaller : Inherits Installer
             Base.ErrorManagement.TGWriteLine("NodeServiceInstaller.vb: . . .Final Step")
         Catch ex As Base.TGException
             Base.ErrorManagement.TGWriteLine("Exception: ProjectInstallerAfterInstall " & ex.Message)
+            ' Passed on, so the installation is rolled back.
+            Throw
         Catch ex As Exception
             Base.ErrorManagement.TGWriteLine("Exception: ProjectInstallerAfterInstall " & ex.Message)
             Throw

@@ -110,6 +110,7 @@ Partial Public Class TGDaemonClass
             result = ms.ToArray()
         Catch ex As SerializationException
             LogMessage("Exception: " & ChannelName & " SerializeObjectToByteArray " & ex.Message)
+            Throw
         Finally
             If Not ms Is Nothing Then
                 ms.Close()
@@ -123,6 +124,7 @@ Partial Public Class TGDaemonClass
         Dim ms As New MemoryStream
         Try
             Dim bf As New BinaryFormatter
+            bf.Binder = New TGSerializationBinder()
             ms.Write(data, 0, data.Length)
             ms.Position = 0
             result = CType(bf.Deserialize(ms), ISerializable)

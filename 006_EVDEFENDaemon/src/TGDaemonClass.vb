@@ -912,10 +912,13 @@ Partial Public Class TGDaemonClass
         Dim kvp As DictionaryEntry
         Dim tPlayerId As Guid
         Dim tMySender As SharedMemClass
+        Dim tGroup As GameGroup = GroupIdToGameGroup(CType(msg.Item("GroupGUID"), Guid))
         For Each kvp In PlayerGuidToSender
 
             ' Check to see if we have a matching sender.
             tPlayerId = CType(kvp.Key, Guid)
+            ' Only the players of the message's group.
+            If Not tGroup.PlayerGuidToNumber.Contains(tPlayerId) Then Continue For
             tbs = CType(kvp.Value, String)
 
             If PlayerGuidToSenderShared.Contains(tPlayerId) Then
@@ -1016,7 +1019,13 @@ Partial Public Class TGDaemonClass
                 If internalMessageQueue.Contains(internalKeys(0)) Then
                     Dim tTgMsgClass As TGMsgClass = DirectCast(internalMessageQueue(internalKeys(0)), TGMsgClass)
                     If Not (tTgMsgClass Is Nothing) Then
-                        MessageHandlerTest(tTgMsgClass)
+                        ' Whatever one message raises is logged here, so the timer goes on with
+                        ' the next one.
+                        Try
+                            MessageHandlerTest(tTgMsgClass)
+                        Catch exp As Exception
+                            LogMessage("Exception: " & internalFileName & " OnFakeServerTimer " & exp.Message)
+                        End Try
                     End If
                     internalMessageQueue.Remove(internalKeys(0))
                 End If

@@ -158,6 +158,50 @@ Public Class ProductionTests
         Assert.NotNull(Receive("tgheartbeatdata", Function(m) SubTypeIs(m, TGMsgClass.HeartbeatMsgSubtype.NodeServerShutdown)))
     End Sub
 
+    <Fact>
+    Public Sub AHeldQueueLosesRepeatsAndOverlapsNoMessage()
+        Dim conn As New NodeConnection("nc" & Guid.NewGuid().ToString("N").Substring(0, 8), "localhost", NodeConnection.ConnectionType.GameServer)
+        Dim got As New List(Of String)
+        Dim active As Integer, most As Integer
+        AddHandler conn.MsgReceivedEvent,
+            Sub(s, e)
+                most = Math.Max(most, Threading.Interlocked.Increment(active))
+                SyncLock got
+                    got.Add(CStr(e.Msg("Text")))
+                End SyncLock
+                ' Holding and releasing from a handler, as HoldMyMessages does.
+                If CStr(e.Msg("Text")) = "hold" Then
+                    conn.Disable()
+                    conn.Enable()
+                End If
+                Threading.Thread.Sleep(30)
+                Threading.Interlocked.Decrement(active)
+            End Sub
+        Dim Text As Func(Of String, TGMsgClass) = Function(t) New TGMsgClass(New Hashtable From {{"Text", t}})
+        Try
+            conn.Enable()
+            conn.Disable()
+            Post(conn.Name, Text("while held"))
+            Threading.Thread.Sleep(300)
+            conn.Enable()
+            Assert.True(DaemonTests.WaitFor(Function() got.Count = 1))
+            Using q As New MessageQueue(".\Private$\" & conn.Name)
+                q.Send("not a message")
+            End Using
+            Post(conn.Name, Text("hold"))
+            For i As Integer = 1 To 5
+                Post(conn.Name, Text("m" & i))
+            Next
+            Assert.True(DaemonTests.WaitFor(Function() got.Count = 7))
+            Threading.Thread.Sleep(300)
+            Assert.Equal({"while held", "hold", "m1", "m2", "m3", "m4", "m5"}, got.ToArray())
+            Assert.Equal(1, most)
+        Finally
+            conn.Disable()
+            conn.Dispose()
+        End Try
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("MSMQ_STANDIN_ROOT", Nothing)
         If Directory.Exists(Root) Then Directory.Delete(Root, True)
