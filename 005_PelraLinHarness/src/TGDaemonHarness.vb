@@ -423,7 +423,7 @@ Public NotInheritable Class TGDaemonHarness
             If exitNow Then Application.Exit()
 
         Catch
-            Const options As MessageBoxOptions = MessageBoxOptions.RightAlign Or MessageBoxOptions.RtlReading
+            Const options As MessageBoxOptions = 0
             Dim errorText As String = _
                  "An unexpected exception occurred while calling HandleException " + _
                  "with policy 'Server Suite Policy'. "
@@ -731,10 +731,11 @@ Public NotInheritable Class TGDaemonHarness
 
                     nodeInfo.Text += Dump(msg, DirectionString(Direction), playerName) + Environment.NewLine
 
-                    ' Limit the amount of text in the text box at any given time. 
+                    ' Limit the amount of text in the text box at any given time. With no further
+                    ' "##", the newest entry alone is too long, and its end is kept.
                     While nodeInfo.Text.Length > 4000
                         nodeInfo.Text = nodeInfo.Text.Substring(2)
-                        nodeInfo.Text = nodeInfo.Text.Substring(nodeInfo.Text.IndexOf("##"))
+                        nodeInfo.Text = nodeInfo.Text.Substring(Math.Max(0, nodeInfo.Text.IndexOf("##")))
                     End While
 
                     ' The text box shows a node's log only while that node is selected. Other

@@ -105,6 +105,15 @@ Public Class HarnessTests
                 Assert.True(WaitFor(Function() CType(gameNode.Tag, NodeData).Text.Contains("## Client --> Game Daemon from ")))
                 Tree.SelectedNode = gameNode
                 Assert.Contains("Player Joined: ", Control(Of RichTextBox)("TextBox1").Text)
+                ' One message whose entry is longer than the text kept: the entry's end stays.
+                Dim large As New Hashtable()
+                For key As Integer = 10000 To 10250
+                    large.Add(key, Nothing)
+                Next
+                a.Send(large)
+                Assert.True(WaitFor(Function() Not Control(Of RichTextBox)("TextBox1").Text.Contains("Player Joined: ")))
+                Assert.Contains(" = <nothing>", CType(gameNode.Tag, NodeData).Text)
+                Assert.True(CType(gameNode.Tag, NodeData).Text.Length <= 4000)
 
                 ' The daemon buttons do nothing while a game node is selected.
                 Control(Of Button)("btnEndAllGames").PerformClick()
