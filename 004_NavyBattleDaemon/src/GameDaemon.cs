@@ -289,6 +289,8 @@ namespace NavyBattleDaemon
 		public void Close()
 		{
 			EndAllGames();
+			// The static event would otherwise keep this closed daemon alive.
+			Game.PostErrorEvent -= new Game.PostErrorEventHandler(this.PostErrorHandler);
 			m_myTgD.Shutdown();
 			m_myTgD.Dispose();
 		}
