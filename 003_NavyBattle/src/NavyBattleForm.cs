@@ -63,6 +63,8 @@ namespace NavyBattle
 			// again. GameClosing passes true to close the form.
 			if (needsClose == true)
 			{
+				// The leave is already sent: closing must not run OnClose again from Closing.
+				this.Closing -= new System.ComponentModel.CancelEventHandler(this.NavyBattleForm_Closing);
 				this.Close();
 			}    
 		}

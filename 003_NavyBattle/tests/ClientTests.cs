@@ -2,6 +2,8 @@ using System;
 using System.Collections;
 using System.Reflection;
 using System.Windows.Forms;
+using EVDEFEN.Base;
+using EVDEFEN.Base.SharedMemory;
 using EVDEFEN.Game;
 using Xunit;
 
@@ -113,6 +115,34 @@ namespace NavyBattle.Tests
 			Game(Update(0, -1, 0, false));
 			Assert.False(Fired(3, 3));
 			Assert.True(Fired(1, 1));
+		}
+
+		[Fact]
+		public void AShutdownFromTheServerSendsTheLeaveOnceAndClosesTheWindow()
+		{
+			string server = "q" + Guid.NewGuid().ToString("N");
+			MemClass.ExpectedErrorTypes err = MemClass.ExpectedErrorTypes.None;
+			using (SharedMemClass listener = SharedMemClass.MakeListener(8192, server, ref err))
+			{
+				TGGameClass client = new TGGameClass();
+				typeof(TGGameClass).GetField("mConnected", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(client, true);
+				typeof(TGGameClass).GetField("mSender", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(client, SharedMemClass.MakeSender(server, ref err));
+				typeof(NavyBattleForm).GetField("m_TgGame", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(m_Form, client);
+				// The window without its Load, which would start the client it already has.
+				MethodInfo load = typeof(NavyBattleForm).GetMethod("NavyBattleForm_Load", BindingFlags.NonPublic | BindingFlags.Instance);
+				m_Form.Load -= (EventHandler)Delegate.CreateDelegate(typeof(EventHandler), m_Form, load);
+				m_Form.Show();
+				Application.DoEvents();
+
+				m_Form.AdminEventHandler(this, new AdminEventArgs(AdminEventType.Shutdown, null));
+				Application.DoEvents();
+				Assert.False(m_Form.Visible);
+				Assert.Equal(TGGameSendError.NoError, client.TGGameSendErr);
+				Hashtable leave = null;
+				listener.ReceiveQueueData(ref leave);
+				Assert.NotNull(leave);
+				Assert.Contains("UserLeavingGame", new TGMsgClass(leave).Dump());
+			}
 		}
 
 		public void Dispose()
