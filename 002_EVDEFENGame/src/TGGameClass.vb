@@ -291,9 +291,10 @@ Public Sub RetrieveMessages()
         End If
     End Sub
 
-    ''' <summary>Sends information to the Game Daemon. You can use this function to send any serializable data type(s)
-    ''' which have been added to a hashtable.</summary>
-    <Description(1, "Sends information to the Game Daemon. You can use this function to send any serializable data type(s) which have been added to a hashtable.")> _
+    ''' <summary>Sends information to the Game Daemon. You can use this function to send plain data (primitives, strings,
+    ''' Guid, DateTime, Hashtable, ArrayList, enums, arrays of these) and the game's own serializable types
+    ''' which have been added to a hashtable; the daemon refuses other types.</summary>
+    <Description(1, "Sends information to the Game Daemon. You can use this function to send plain data (primitives, strings, Guid, DateTime, Hashtable, ArrayList, enums, arrays of these) and the game's own serializable types which have been added to a hashtable; the daemon refuses other types.")> _
 Public Function SendToServer(ByVal data As Hashtable) As _
 Boolean
         Dim sent As Boolean = False
