@@ -45,6 +45,9 @@ Public Class OutputTests
         NativeMethods.WritePrivateProfileString("Section", "NewKey", "5", path)
         NativeMethods.GetPrivateProfileString("Section", "NewKey", "-1", value, path)
         Assert.Equal("5", value)
+        ' A write that fails part way leaves the file closed.
+        Assert.Throws(Of NullReferenceException)(Function() NativeMethods.WritePrivateProfileString("Section", "NewKey", Nothing, path))
+        File.WriteAllText(path, "[Section]" & vbCrLf & "NewKey = 5" & vbCrLf & "Name=abc" & vbCrLf)
         NativeMethods.GetPrivateProfileString("Section", "Name", "", value, path)
         Assert.Equal("abc", value)
         File.Delete(path)
