@@ -214,8 +214,10 @@ Public Class MemClass
       mKillListenerEvent = NativeMethods.OpenEvent(SYNCHRONIZE, False, name & "_END")
       'Need to check the event exists and it's not signaled
       Dim waitRes As Integer = NativeMethods.WaitForSingleObject(mKillListenerEvent, 0)
-      If waitRes <> WAIT_TIMEOUT Then NativeMethods.CloseHandle(mKillListenerEvent)
-      If waitRes <> WAIT_TIMEOUT Then mKillListenerEvent = Nothing
+      If waitRes <> WAIT_TIMEOUT Then
+        NativeMethods.CloseHandle(mKillListenerEvent)
+        mKillListenerEvent = Nothing
+      End If
     End If
     If mKillListenerEvent.Equals(IntPtr.Zero) Then 'LastError should equal 5, ERROR_ACCESS_DENIED
       NativeMethods.UnmapViewOfFile(mp)
