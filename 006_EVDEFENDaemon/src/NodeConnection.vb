@@ -35,8 +35,9 @@ Public NotInheritable Class NodeConnection
     Private nodeQ As MessageQueue
     Private Enabled As Boolean
     ''' <summary>
-    ''' True while OnReceiveQ runs. A handler that disables and enables the connection then leaves
-    ''' the next receive to OnReceiveQ, so only one receive loop runs.
+    ''' True while OnReceiveQ runs, until it starts the next receive. A handler that disables and
+    ''' enables the connection then leaves the next receive to OnReceiveQ, so only one receive
+    ''' loop runs.
     ''' </summary>
     Private InReceive As Boolean
     Private useTransactions As Boolean
@@ -282,19 +283,21 @@ Public NotInheritable Class NodeConnection
             End If
             ' This restarts the receive cycle. If this call or EndReceive throws a
             ' MessageQueueException, it is reported and no further receive is started. A handler
-            ' that disabled the connection stops it here.
+            ' that disabled the connection stops it here. The flag is cleared first, as the next
+            ' receive's callback may set it at once.
+            InReceive = False
             If Enabled Then nodeQ.BeginReceive()
         Catch e1 As MessageQueueException
             TGWriteLine("NodeConnection.vb: Exception: OnReceiveQ " & e1.Message)
             ' Disabled, so that Enable can start receiving again.
+            InReceive = False
             Disable()
         Catch e2 As Exception
             TGWriteLine("NodeConnection.vb: Exception: OnReceiveQ " & e2.Message)
             ' Other errors, a message that does not parse or a handler that throws, cost only
             ' that message: the next receive is started.
-            If Enabled Then nodeQ.BeginReceive()
-        Finally
             InReceive = False
+            If Enabled Then nodeQ.BeginReceive()
         End Try
     End Sub
 
