@@ -118,12 +118,12 @@ Public Class FormTraceListener
             InternalForm.Show()
         End If
 
-        Dim Order As Integer = message.IndexOf(CChar(":"))
+        Dim colonIndex As Integer = message.IndexOf(":"c)
         Dim category As String
-        If Order = -1 Then
+        If colonIndex = -1 Then
             category = "<none>"
         Else
-            category = message.Substring(0, Order)
+            category = message.Substring(0, colonIndex)
         End If
         Dim bIncludeMessage As Boolean = True
         If Me.InternalCategoriesToExcludeFromDisplay.Contains( _

@@ -32,7 +32,7 @@ Public Class MemClass
   ''' <summary>
   ''' Cleared only by Dispose; after that Lock always returns False.
   ''' </summary>
-  Private mbInConstruction As Boolean = True
+  Private mbOpen As Boolean = True
   Private Const SIZE_OFFSET As Integer = 0
   ''' <summary>
   ''' Size of the header that holds the block size. Offsets passed to the protected Read, Write and
@@ -249,7 +249,7 @@ Public Class MemClass
     Else
       'When Me is a sender (not owner)
       ' Ensure that the listening thread has already (or is about to witten) the mem sixe
-      If Not mbInConstruction Then Exit Sub
+      If Not mbOpen Then Exit Sub
       ' Waits up to two 1-second tries for the mutex so the owner has finished writing the size
       ' header before it is read.
       waitResult = NativeMethods.WaitForSingleObject(mDataMutex, 1000)
@@ -418,7 +418,7 @@ Public Class MemClass
     'Locked the Shared Mem for writing, but does not actually lock the mem areas, it only permits this instance of the applicaiton class to be the only one to have access.
     If ConnectErrorType <> ExpectedErrorTypes.None Then Return False 'Is more like an assert, I should never lock when this object is disposed
     If mMapping.ToInt64 = 0 Then Throw New TGException("MemClass.vb: Lock(): 44: mMapping.ToInt64 = 0") 'This is now a fatal error as we should have checked ConnectErrorType = ExpectedErrorTypes.None by now
-    If Not mbInConstruction Then Return False 'Is ok to return as we may have closed the shared mem class but we are attempting to close another user of this class from the closing thread
+    If Not mbOpen Then Return False 'Is ok to return as we may have closed the shared mem class but we are attempting to close another user of this class from the closing thread
     Dim waitResult As Integer = NativeMethods.WaitForSingleObject(mDataMutex, 1000)
     If waitResult = WAIT_TIMEOUT Then
       Return False 'Want to abort, this can happen when managed and scxslib dll threads call shared mems at the same time
@@ -536,7 +536,7 @@ Public Class MemClass
       ' Must be set before the handles close so the listener's WAIT_FAILED path exits instead of
       ' throwing.
       ConnectErrorType = ExpectedErrorTypes.Disposing
-      mbInConstruction = False
+      mbOpen = False
 
       If mMeOwner Then
         'Tell the owning thread that is listening on this event to change to the dead mode
