@@ -191,8 +191,7 @@ Public Class NativeMethods
 
                 If split(0).Trim() = lpKeyName Then
                     'Write the value
-                    Dim temp As Object = split(0).Trim() & " = " & lpString.Trim()
-                    sw.WriteLine(temp)
+                    sw.WriteLine(split(0).Trim() & " = " & lpString.Trim())
                     found = True
                 Else
                     'Write the line given

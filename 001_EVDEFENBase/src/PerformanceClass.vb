@@ -197,7 +197,7 @@ Public Class PerformanceClass
     Dim endTime As Long
     QueryPerformanceCounter(endTime)
     ' The elapsed time is measured from the StartTimerH call.
-    Dim ttime As Object = endTime - StartTime
+    Dim ttime As Long = endTime - StartTime
     ErrorManagement.TGWriteLine("vvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvv", "Performance")
     ErrorManagement.TGWriteLine("TotalTime = " & CStr(ttime / Frequency).PadLeft(15), "Performance")
     DisplayMetrics()

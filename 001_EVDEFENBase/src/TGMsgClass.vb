@@ -110,14 +110,14 @@ Public Class TGMsgClass
     Public Overridable Function GetStringFromMsg() As String
         If UseSignedMessages Then
             Dim td As TripleDES
-            Dim mac As Object
+            Dim mac As String
 
             Dim unsignedString As String = GetUnsignedStringFromMsg()
 
             td = New TripleDES()
             mac = td.GetHash(unsignedString)
 
-            Return CType(mac + unsignedString, String)
+            Return mac + unsignedString
         Else
             Return GetUnsignedStringFromMsg()
         End If
@@ -398,8 +398,7 @@ Public NotInheritable Class TGPrivateMsgClass
         bf.Binder = New TGSerializationBinder()
         Dim ms As New MemoryStream
 
-        Dim unCrypted As Object = crypt.Decrypt(data)
-        Dim buffer() As Byte = Convert.FromBase64String(CStr(unCrypted))
+        Dim buffer() As Byte = Convert.FromBase64String(crypt.Decrypt(data))
         Dim h As Hashtable
 
         ms.Write(buffer, 0, buffer.Length)
