@@ -98,7 +98,7 @@ Public Class MemClass
         If waitResult = WAIT_TIMEOUT Then 'Failed, none owner of mutex still holds it after 1 second
           NativeMethods.CloseHandle(dataMutex)
           Exit Sub
-        ElseIf waitResult <> 0 Then
+        ElseIf waitResult <> WAIT_OBJECT_0 Then
           If waitResult = WAIT_ABANDONED_0 Then
             waitResult = NativeMethods.WaitForSingleObject(dataMutex, 1000) 'Need to wait for mm as well (The mm is  a reflection of the mutex being released)
             If waitResult = WAIT_ABANDONED_0 Or waitResult = WAIT_TIMEOUT Or waitResult = WAIT_FAILED Then
@@ -149,7 +149,7 @@ Public Class MemClass
         End If
       End If
       'Open the data event
-      dataEvent = NativeMethods.OpenEvent(2, False, name & "_EVENT") 'EVENT_MODIFY_STATE
+      dataEvent = NativeMethods.OpenEvent(EVENT_MODIFY_STATE, False, name & "_EVENT")
       If dataEvent.Equals(IntPtr.Zero) Then
         NativeMethods.CloseHandle(dataMutex)
         Throw New TGException("NuMemClass.vb: New(): Connect to DataEvent failed. LastError=" & Runtime.InteropServices.Marshal.GetLastWin32Error)
@@ -460,16 +460,16 @@ Public Class MemClass
       lastError = Runtime.InteropServices.Marshal.GetLastWin32Error 'Store the result to ensure that it is not changed by subsequent calls before the Select Case below
       Select Case waitResult
         Case WAIT_TIMEOUT
-        Case WAIT_ABANDONED_0, WAIT_ABANDONED_0 + 1 'Occurs when the named object was not created.
+        Case WAIT_ABANDONED_0, WAIT_ABANDONED_1 'Occurs when the named object was not created.
           Exit Do
         Case WAIT_OBJECT_0  'DataEvent received
           RaiseEvent DataReceived()
-        Case WAIT_OBJECT_0 + 1  'KillListenerEvent received. Thread can terminate.
+        Case WAIT_OBJECT_1  'KillListenerEvent received. Thread can terminate.
           Exit Do
         Case WAIT_FAILED
           ' Dispose closes the handles this thread waits on. While Disposing or Disposed, error 6
           ' is treated as a normal shutdown rather than a failure.
-          If lastError = 6 And (ConnectErrorType = ExpectedErrorTypes.Disposed Or ConnectErrorType = ExpectedErrorTypes.Disposing) Then
+          If lastError = ERROR_INVALID_HANDLE And (ConnectErrorType = ExpectedErrorTypes.Disposed Or ConnectErrorType = ExpectedErrorTypes.Disposing) Then
             Exit Do
           Else
             Throw New TGException("WaitForMultipleObjects failed. GetLastError = " & CStr(lastError))
@@ -478,7 +478,7 @@ Public Class MemClass
       End Select
     Loop
 
-    If waitResult = WAIT_ABANDONED_0 Or waitResult = WAIT_ABANDONED_0 + 1 Then
+    If waitResult = WAIT_ABANDONED_0 Or waitResult = WAIT_ABANDONED_1 Then
       Throw New TGException("One of our events was abandoned")
     End If
   End Sub
