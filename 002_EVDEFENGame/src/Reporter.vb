@@ -192,9 +192,7 @@ Public Module Reporter
                     Case 0
                         osString = "Windows 95"
                     Case 10
-                        Dim YikesVariableName As Integer
-                        YikesVariableName = osInfo.Version.Build
-                        If YikesVariableName = 2222 Then
+                        If osInfo.Version.Build = 2222 Then
                             osString = "Windows 98 Second Edition"
                         Else
                             osString = "Windows 98"
@@ -270,13 +268,13 @@ Public Module Reporter
 
             Dim ht As Hashtable = deserializedData
             If ht.Contains("LoginData") Then
-                Dim rht As Hashtable = ht("LoginData")
+                Dim loginData As Hashtable = ht("LoginData")
 
-                If rht.Contains("Name") Then
-                    Dim GData As String = rht("Name").ToString()
+                If loginData.Contains("Name") Then
+                    Dim account As String = loginData("Name").ToString()
                     fs.Close()
 
-                    Return GData
+                    Return account
                 Else
                     fs.Close()
                     Return "Could not Retrieve Account, missing 'Name' in LoginData"
@@ -346,9 +344,9 @@ Public Module Reporter
         Dim ht As Hashtable = deserializedData
         If ht.Contains("GUIDc") Then
 
-            Dim GData As String = ht("GUIDc").ToString()
+            Dim guidc As String = ht("GUIDc").ToString()
             fs.Close()
-            Return GData
+            Return guidc
         Else
 
 
