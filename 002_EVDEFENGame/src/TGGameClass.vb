@@ -109,15 +109,15 @@ Public Sub Start(<Description(1, "Specifies the size of the Recieving Queue in b
     End Sub
 
     Private Sub InitTGGame(ByVal sender As Object, ByVal e As EventArgs)
-        Dim expe As MemClass.ExpectedErrorTypes
-        mSender = SharedMemClass.MakeSender(mServerQ, expe)
-        If mSender Is Nothing Or expe <> MemClass.ExpectedErrorTypes.None Then
-            If expe = MemClass.ExpectedErrorTypes.CannotCreateSenderBecauseTargetListenerIsDead Then
+        Dim expectedError As MemClass.ExpectedErrorTypes
+        mSender = SharedMemClass.MakeSender(mServerQ, expectedError)
+        If mSender Is Nothing Or expectedError <> MemClass.ExpectedErrorTypes.None Then
+            If expectedError = MemClass.ExpectedErrorTypes.CannotCreateSenderBecauseTargetListenerIsDead Then
                 mSender = Nothing
             Else
                 Throw New TGException( _
                 "TGGameClass.vb: InitTGGame(): " & _
-                "mSender could not be created. LastErr=" & expe.ToString)
+                "mSender could not be created. LastErr=" & expectedError.ToString)
             End If
         End If
         If mSender Is Nothing Then Return
@@ -133,10 +133,10 @@ Public Sub Start(<Description(1, "Specifies the size of the Recieving Queue in b
             clientAppAddress = mGroupGUID.ToString
         End If
         mListenerName = clientAppAddress
-        mListener = SharedMemClass.MakeListener(mGameQSize, clientAppAddress, expe)
-        If mListener Is Nothing Or expe <> MemClass.ExpectedErrorTypes.None Then
+        mListener = SharedMemClass.MakeListener(mGameQSize, clientAppAddress, expectedError)
+        If mListener Is Nothing Or expectedError <> MemClass.ExpectedErrorTypes.None Then
             Throw New TGException( _
-            "TGGameClass.vb: InitTGGame(): mListener (" & clientAppAddress & ")could not be created. ExpectedError=" & expe.ToString)
+            "TGGameClass.vb: InitTGGame(): mListener (" & clientAppAddress & ")could not be created. ExpectedError=" & expectedError.ToString)
         End If
         AddHandler mListener.DataReceived, AddressOf DataRecievedHandler
         Debug.WriteLine(clientAppAddress & " - Listener Started")
@@ -322,9 +322,8 @@ Boolean
                     sent = False
                     mTGGameSendErr = TGGameSendError.NoAvailableSender
                 Else
-                    Dim sbool As Boolean = mSender.Send(msg.Hash)
-                    sent = sbool
-                    If Not sbool Then
+                    sent = mSender.Send(msg.Hash)
+                    If Not sent Then
                         Dim err As MemClass.ExpectedErrorTypes = mSender.LastError
                         Select Case err
                             Case MemClass.ExpectedErrorTypes.CannotCreateSenderBecauseTargetListenerIsDead
