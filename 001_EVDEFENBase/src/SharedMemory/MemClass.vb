@@ -193,7 +193,7 @@ Public Class MemClass
       ' A size of 4 lets CheckBounds allow the 4-byte header read before the real size is known.
       ' An existing mapping must report the same size as requested, for example 1024 and 1024.
       mSize = 4
-      mSize = internalReadHeaderInt(0)
+      mSize = internalReadHeaderInt(SIZE_OFFSET)
       If mSize <> size Then
         NativeMethods.UnmapViewOfFile(mp)
         NativeMethods.CloseHandle(mMapping)
@@ -236,7 +236,7 @@ Public Class MemClass
     If mMeOwner Then
       'If Me is the Master
       mSize = size
-      internalWriteHeaderInt(mSize, 0)
+      internalWriteHeaderInt(mSize, SIZE_OFFSET)
       ' The size write checks name_END and disposes the object if it is signaled. In that case the
       ' listener must not be started.
       If disposedValue Then
@@ -266,7 +266,7 @@ Public Class MemClass
       lock_depth += 1
 
       mSize = 4
-      mSize = internalReadHeaderInt(0)
+      mSize = internalReadHeaderInt(SIZE_OFFSET)
       ' A block of 4 bytes or less would leave no room for data after the header.
       If mSize <= 4 Then
         Dispose()
