@@ -35,7 +35,7 @@ Public NotInheritable Class Globalization
 
 
   Public Shared Function TGStringToSingle(ByVal value As String) As Single
-    Return CSng(Single.Parse(value, TGCultureInfo.NumberFormat))
+    Return Single.Parse(value, TGCultureInfo.NumberFormat)
   End Function
 
 #Region "ToUpper"

@@ -386,7 +386,7 @@ Public NotInheritable Class TGPrivateMsgClass
 
     Public Sub Initialize(ByVal key() As Byte)
         Dim iv() As Byte
-        iv = New Byte() {CByte(8), CByte(7), CByte(6), CByte(5), CByte(4), CByte(3), CByte(2), CByte(1)}
+        iv = New Byte() {8, 7, 6, 5, 4, 3, 2, 1}
         crypt = New TripleDES(key, iv)
     End Sub
 

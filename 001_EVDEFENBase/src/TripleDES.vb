@@ -17,7 +17,7 @@ Public Class TripleDES
 
     Public Sub New(ByVal key() As Byte)
         ' Defaults
-        Dim iv() As Byte = New Byte() {CByte(8), CByte(7), CByte(6), CByte(5), CByte(4), CByte(3), CByte(2), CByte(1)}
+        Dim iv() As Byte = New Byte() {8, 7, 6, 5, 4, 3, 2, 1}
         crpKeys = key
         initVector = iv
     End Sub
@@ -26,7 +26,7 @@ Public Class TripleDES
         'Defaults
         Dim key() As Byte = Encoding.ASCII.GetBytes("KEY_PLACEHOLDER_24_BYTES")
 
-        Dim iv() As Byte = New Byte() {CByte(8), CByte(7), CByte(6), CByte(5), CByte(4), CByte(3), CByte(2), CByte(1)}
+        Dim iv() As Byte = New Byte() {8, 7, 6, 5, 4, 3, 2, 1}
 
         crpKeys = key
         initVector = iv
