@@ -54,7 +54,7 @@ namespace NavyBattleDaemon
 		/// One placement grid per player, indexed by player number 0 or 1. A null entry means that
 		/// player has not placed yet.
 		/// </summary>
-		int[][,] m_Placement = new int[2][,];
+		int[][,] m_Placement = new int[NumPlayers][,];
 
 
 		private int m_turn;
@@ -159,7 +159,7 @@ namespace NavyBattleDaemon
 			PlayerLeftGameEvent (m_id, (Guid)m_group.PlayerNumberToGuid[playerNum]);
 
 			// any active player left?
-    			if (numActive < 2)
+    			if (numActive < NumPlayers)
       					GameOverEvent (m_id);
 
 		}
