@@ -31,7 +31,7 @@ Public NotInheritable Class TGDaemonHarness
     Const GameDaemonName As String = "GameDaemon"
 
     'local Assembly vars
-    Private TgGameDaemon As Assembly
+    Private DaemonAssembly As Assembly
     Private Parent As Form1
     Private DaemonFilePath As String
     Private IsServiceMode As Boolean
@@ -96,7 +96,7 @@ Public NotInheritable Class TGDaemonHarness
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf OnUnhandledException
         ' ThreadException covers exceptions on the Windows Forms thread. UnhandledException covers
         ' the other threads.
-        AddHandler Application.ThreadException, AddressOf OnGuiUnhandedException
+        AddHandler Application.ThreadException, AddressOf OnGuiUnhandledException
     End Sub
 
 #End Region
@@ -226,11 +226,11 @@ Public NotInheritable Class TGDaemonHarness
         Try
 
             ' The field holds only the most recently loaded assembly. Each call overwrites it.
-            TgGameDaemon = Assembly.LoadFrom(daemonFileName)
+            DaemonAssembly = Assembly.LoadFrom(daemonFileName)
 
             Dim sb As New StringBuilder("Loaded modules: " & Environment.NewLine)
             Dim m As [Module]
-            For Each m In TgGameDaemon.GetLoadedModules()
+            For Each m In DaemonAssembly.GetLoadedModules()
                 sb.Append("    " & m.Name & Environment.NewLine)
 
                 Dim types() As Type
@@ -406,7 +406,7 @@ Public NotInheritable Class TGDaemonHarness
         HandleUnhandledException(CType(e.ExceptionObject, Exception))
     End Sub
 
-    Private Shared Sub OnGuiUnhandedException(ByVal sender As Object, ByVal e As ThreadExceptionEventArgs)
+    Private Shared Sub OnGuiUnhandledException(ByVal sender As Object, ByVal e As ThreadExceptionEventArgs)
         HandleUnhandledException(e.Exception)
     End Sub
 
@@ -445,8 +445,8 @@ Public NotInheritable Class TGDaemonHarness
             If Not node.Tag Is Nothing Then
                 ' Late-bound access to Tag.id. Every node in these collections whose Tag is set
                 ' must carry an id that converts to a Guid, or the search raises.
-                Dim GameId As Guid = CType(node.Tag.id, Guid)
-                If GameId.Equals(daemonId) Then Return node
+                Dim DaemonNodeId As Guid = CType(node.Tag.id, Guid)
+                If DaemonNodeId.Equals(daemonId) Then Return node
             End If
         Next
         Return Nothing
