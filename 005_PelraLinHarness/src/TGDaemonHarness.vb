@@ -838,7 +838,7 @@ Public NotInheritable Class TGDaemonHarness
         Dim daemon As IGameDaemon = CType(sender, IGameDaemon)
         Dim daemonNode As TreeNode = FindDaemonNode(daemon.Id)
         If Not (daemonNode Is Nothing) Then
-            Dim groupTextId As String = CType(e.GroupId.ToString(), String)
+            Dim groupTextId As String = e.GroupId.ToString()
             If groupTextId Is Nothing Then
                 groupTextId = "Problem GroupID"
             End If
@@ -929,7 +929,7 @@ Public NotInheritable Class TGDaemonHarness
 
         Dim sNumPlayers As String = Nothing
         ' Reads NumPlayers from the channel's .ini file, with "-1" as the default.
-        GetPrivateProfileString("", "NumPlayers", CStr(CInt("-1")), sNumPlayers, sPath)
+        GetPrivateProfileString("", "NumPlayers", "-1", sNumPlayers, sPath)
         ' A value that is not a whole number raises here.
         Dim NumPlayers As Integer = Integer.Parse(sNumPlayers, TGCultureInfo.NumberFormat)
         ' Zero or more selects test harness mode, for example 4 gives "TestHarness Mode (4
