@@ -9,7 +9,7 @@ Public Class NodeForm
 
     Private MyNodeServer As INodeServer
     Private RichMessage As New Base.RtfClass
-    Private RichThing As New Base.RtfClass
+    Private RichActions As New Base.RtfClass
 
 #End Region
 
@@ -144,10 +144,10 @@ Public Class NodeForm
                     Color = Base.RtfClass.RtfColor.Black
             End Select
         End If
-        RichThing.PrependToRtf(e.Message & vbCrLf, Color, Base.RtfClass.RtfFont.CourierNew)
+        RichActions.PrependToRtf(e.Message & vbCrLf, Color, Base.RtfClass.RtfFont.CourierNew)
 
         SyncLock TextBoxActions
-            TextBoxActions.Rtf = RichThing.RtfString
+            TextBoxActions.Rtf = RichActions.RtfString
         End SyncLock
 
     End Sub
@@ -159,16 +159,16 @@ Public Class NodeForm
     Private Sub InformUser(ByVal e As String) ' Handler for Messages
         Dim tempArray() As Char = {CChar(vbCr)}
         Dim ArrayDelimited() As String = e.Split(tempArray)
-        Dim Dimmed As Integer
+        Dim lastIndex As Integer
         Dim Counter As Integer
         Dim Color As Base.RtfClass.RtfColor
 
-        Dimmed = ArrayDelimited.Length - 1
+        lastIndex = ArrayDelimited.Length - 1
         ' The first pass writes MsgType and SubType lines in blue and blanks them. The second
         ' pass prepends the remaining lines above them. The message reads other lines first,
         ' then the header lines. Both passes walk backwards, so each group keeps its original
         ' order.
-        For Counter = Dimmed To 0 Step -1 'This cycles through each array line in reverse order
+        For Counter = lastIndex To 0 Step -1 'This cycles through each array line in reverse order
 
             Color = Base.RtfClass.RtfColor.DarkMagenta
             If InStr(ArrayDelimited(Counter), "MsgType = ") > 0 Then Color = Base.RtfClass.RtfColor.Blue
@@ -180,7 +180,7 @@ Public Class NodeForm
             End If
 
         Next Counter
-        For Counter = Dimmed To 0 Step -1 'This cycles through each array line in reverse order
+        For Counter = lastIndex To 0 Step -1 'This cycles through each array line in reverse order
 
             ' I will define some other formatting strings
             Color = Base.RtfClass.RtfColor.DarkMagenta
