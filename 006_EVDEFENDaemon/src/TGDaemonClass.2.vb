@@ -69,12 +69,12 @@ Partial Public Class TGDaemonClass
             iniFileAndPath = System.Windows.Forms.Application.StartupPath & "\" & ChannelName & ".ini"
         End If
 
-        Dim ls2 As String
-        Dim ls As String
-        NativeMethods.GetPrivateProfileString("", "NumPlayers", CStr(CInt("-1")), ls, iniFileAndPath)
-        NumPlayers = Int32.Parse(ls, TGCultureInfo.NumberFormat)
-        NativeMethods.GetPrivateProfileString("", "MilliSecsLatency", CStr(CInt("0")), ls2, iniFileAndPath)
-        mSimulatedMqDelay = Int32.Parse(ls2, TGCultureInfo.NumberFormat)
+        Dim sLatency As String
+        Dim sNumPlayers As String
+        NativeMethods.GetPrivateProfileString("", "NumPlayers", "-1", sNumPlayers, iniFileAndPath)
+        NumPlayers = Int32.Parse(sNumPlayers, TGCultureInfo.NumberFormat)
+        NativeMethods.GetPrivateProfileString("", "MilliSecsLatency", "0", sLatency, iniFileAndPath)
+        mSimulatedMqDelay = Int32.Parse(sLatency, TGCultureInfo.NumberFormat)
 
         ' Load running configuration.
         NativeMethods.GetPrivateProfileString("", "QueueServer", myHostName, Me.BeatServer, iniFileAndPath)
@@ -267,7 +267,7 @@ Partial Public Class TGDaemonClass
         Else
             myMsg.Add("SubType", TGMsgClass.HeartbeatMsgSubtype.KeepAlive)
         End If
-        myMsg.Add("HostInfo", CType(Me.MyServerInfo, ServerInfo))
+        myMsg.Add("HostInfo", Me.MyServerInfo)
         SendServerMessage(NodeConnection.ConnectionType.BeatServer, myMsg)
     End Sub
 

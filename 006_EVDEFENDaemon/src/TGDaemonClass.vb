@@ -58,7 +58,7 @@ Partial Public Class TGDaemonClass
 
     ' Test harness variables
     Private iTestHarGrp As GameGroup
-    Private iTestHarCurGrouOff As Integer
+    Private iTestHarGrpPlayers As Integer
 
     ' =========== Methods =============
     ''' <summary>Gets or sets a hashtable containing group objects. Indexed on Group GUID</summary>
@@ -677,14 +677,14 @@ Partial Public Class TGDaemonClass
                 End If
             Else
                 ' Must be a start of group message. Generate an ID for a local game group.
-                iTestHarCurGrouOff += 1
-                If (iTestHarCurGrouOff > NumPlayers) Then
+                iTestHarGrpPlayers += 1
+                If (iTestHarGrpPlayers > NumPlayers) Then
                     ' Start a new group - reset the number of players to NumPlayers
-                    iTestHarCurGrouOff = 1
+                    iTestHarGrpPlayers = 1
                 End If
 
                 ' Find a group for the player (svr will create if it doesn't exist.
-                If iTestHarCurGrouOff = 1 Then
+                If iTestHarGrpPlayers = 1 Then
                     ' We need to create a new group.
                     iNewGrp = CreateGroup(internalFileName)
                     GameGroups.Add(iNewGrp.Id, iNewGrp)
@@ -908,7 +908,7 @@ Partial Public Class TGDaemonClass
         ' Add a ClientAppAddress to make the message look well-formed 
         ' TGP2PClient needs to parse this in the same way as it would have done had it come from a ComServer
         msg.Add("ClientAppAddress", "")
-        Dim tbs As String
+        Dim clientAddress As String
         Dim kvp As DictionaryEntry
         Dim tPlayerId As Guid
         Dim tMySender As SharedMemClass
@@ -919,11 +919,11 @@ Partial Public Class TGDaemonClass
             tPlayerId = CType(kvp.Key, Guid)
             ' Only the players of the message's group.
             If Not tGroup.PlayerGuidToNumber.Contains(tPlayerId) Then Continue For
-            tbs = CType(kvp.Value, String)
+            clientAddress = CType(kvp.Value, String)
 
             If PlayerGuidToSenderShared.Contains(tPlayerId) Then
                 ' Send the message to a client user in the form of a shared memory segment.
-                msg.Item("ClientAppAddress") = tbs
+                msg.Item("ClientAppAddress") = clientAddress
 
                 ' Do it!
                 tMySender = DirectCast(PlayerGuidToSenderShared.Item(tPlayerId), SharedMemClass)
@@ -1013,8 +1013,7 @@ Partial Public Class TGDaemonClass
     Private Sub OnFakeServerTimer(ByVal e As Object)
         SyncLock internalMessageQueue
             Dim tMsgList As Collection = New Collection()
-            Dim tj As DateTime = Now
-            Dim tTicks As Long = tj.Ticks
+            Dim tTicks As Long = Now.Ticks
             Do While (internalKeys.Count > 0) AndAlso (internalKeys(0) < tTicks)
                 If internalMessageQueue.Contains(internalKeys(0)) Then
                     Dim tTgMsgClass As TGMsgClass = DirectCast(internalMessageQueue(internalKeys(0)), TGMsgClass)
