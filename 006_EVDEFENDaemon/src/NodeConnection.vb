@@ -263,23 +263,23 @@ Public NotInheritable Class NodeConnection
     ''' <summary>
     ''' This method handles the messages that are queued up.
     ''' </summary>
+    ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    ''' <param name="q"></param>
-    Private Sub OnReceiveQ(ByVal e As Object, ByVal q As ReceiveCompletedEventArgs)
+    Private Sub OnReceiveQ(ByVal sender As Object, ByVal e As ReceiveCompletedEventArgs)
         InReceive = True
         Try
-            Dim latestMsg As Message = nodeQ.EndReceive(q.AsyncResult)
+            Dim latestMsg As Message = nodeQ.EndReceive(e.AsyncResult)
             ' The body is read as a string, matching the formatter set in Connect and the raw
             ' string that Send posts.
             Dim msg As TGMsgClass = TGMsgClass.GetMsgFromString(CStr(latestMsg.Body))
 
             ' The event is raised only when a sender object came with the completion. Either
             ' way the next receive is started.
-            If Not e Is Nothing Then
+            If Not sender Is Nothing Then
                 TGWriteLine("NodeConnection.vb: Received " & msg.GetStringFromMsg.Length & " chars")
                 ' Handlers run on this callback before the next BeginReceive, so messages
                 ' reach subscribers one at a time.
-                RaiseEvent MsgReceivedEvent(e, New MsgReceivedEventArgs(msg, CStr(latestMsg.Body)))
+                RaiseEvent MsgReceivedEvent(sender, New MsgReceivedEventArgs(msg, CStr(latestMsg.Body)))
             End If
             ' This restarts the receive cycle. If this call or EndReceive throws a
             ' MessageQueueException, it is reported and no further receive is started. A handler
