@@ -68,26 +68,26 @@ namespace VCTicTacToeDaemon
 		/// handler that calls back in from another thread can deadlock.
 		/// </summary>
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_MsgToGroupEvent(Guid id, Hashtable msg)
+		protected void RaiseMsgToGroupEvent(Guid id, Hashtable msg)
 		{
 			// Testing for null avoids an exception when nothing has subscribed.
 			if (MsgToGroupEvent != null)
 				MsgToGroupEvent(id, msg);
 		}
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_MsgToPlayerEvent(Guid id, int PlayerNumber, Hashtable msg)
+		protected void RaiseMsgToPlayerEvent(Guid id, int PlayerNumber, Hashtable msg)
 		{
 			if (MsgToPlayerEvent != null)
 				MsgToPlayerEvent(id, PlayerNumber, msg);
 		}
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_GameOverEvent(Guid id)
+		protected void RaiseGameOverEvent(Guid id)
 		{
 			if (GameOverEvent != null)
 				GameOverEvent(id);
 		}
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_PlayerLeftGameEvent(Guid id, Guid playerGuid)
+		protected void RaisePlayerLeftGameEvent(Guid id, Guid playerGuid)
 		{
 			if (PlayerLeftGameEvent != null)
 				PlayerLeftGameEvent(id, playerGuid);
@@ -99,7 +99,7 @@ namespace VCTicTacToeDaemon
 		/// On a static method, Synchronized locks the type, so every Game shares this one lock.
 		/// </summary>
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected static void raise_PostErrorEvent(String text)
+		protected static void RaisePostErrorEvent(String text)
 		{
 			if (PostErrorEvent != null)
 				PostErrorEvent(text);

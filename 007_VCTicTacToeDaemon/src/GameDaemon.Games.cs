@@ -30,9 +30,9 @@ namespace VCTicTacToeDaemon
 			m_bAllowNewGames = true;
 
 			if (m_myTgD.Startup(this.Channel))
-				raise_DiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("TgDaemon Started: " + DateTime.Now.ToString() + "\n"));
+				RaiseDiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("TgDaemon Started: " + DateTime.Now.ToString() + "\n"));
 			else
-				raise_DiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("TgDaemon failed to start.\n"));
+				RaiseDiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("TgDaemon failed to start.\n"));
 		}
 
 		/// <summary>
@@ -53,15 +53,15 @@ namespace VCTicTacToeDaemon
 			game.PlayerLeftGameEvent += new Game.PlayerLeftGameEventHandler(this.PlayerLeftHandler);
 			m_hshGames.Add(groupId, game);
 
-			raise_DiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("Start New Game: " + DateTime.Now.ToString() + "\n"));
+			RaiseDiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("Start New Game: " + DateTime.Now.ToString() + "\n"));
 			game.StartFirstGame();
 			m_myTgD.GameStartedForGroup(groupId);
-			raise_GameStartedEvent(this, new GameDaemonEventArgs(groupId));
+			RaiseGameStartedEvent(this, new GameDaemonEventArgs(groupId));
 
 			foreach (GamePerson player in group.Players.Values)
 			{
 				if (!player.AI)
-					raise_PlayerJoinedEvent(this, new GameDaemonEventArgs(groupId, player.Id, player.PlayerNumber, player.Nick));
+					RaisePlayerJoinedEvent(this, new GameDaemonEventArgs(groupId, player.Id, player.PlayerNumber, player.Nick));
 			}
 			e.Success = true;
 		}
@@ -72,9 +72,9 @@ namespace VCTicTacToeDaemon
 		public void MsgReceive(object sender, PlayerMsgEventArgs e)
 		{
 			if (m_hshGames.Contains(e.GroupId))
-				raise_MsgIntoDaemonEvent(this, new GameDaemonMsgEventArgs(e.GroupId, e.PlayerNumber, e.Msg));
+				RaiseMsgIntoDaemonEvent(this, new GameDaemonMsgEventArgs(e.GroupId, e.PlayerNumber, e.Msg));
 			else
-				raise_DiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("    Message to a group we don't have. (" + e.GroupId.ToString() + ")\n"));
+				RaiseDiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("    Message to a group we don't have. (" + e.GroupId.ToString() + ")\n"));
 		}
 
 		/// <summary>
@@ -86,8 +86,8 @@ namespace VCTicTacToeDaemon
 				return;
 
 			m_myTgD.GameOverMsgToGroup(groupId);
-			raise_DiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("    GameOver. (" + groupId.ToString() + ")\n"));
-			raise_GameEndedEvent(this, new GameDaemonEventArgs(groupId));
+			RaiseDiagnosticMsgEvent(this, new GameDaemonMsgEventArgs("    GameOver. (" + groupId.ToString() + ")\n"));
+			RaiseGameEndedEvent(this, new GameDaemonEventArgs(groupId));
 			m_hshGames.Remove(groupId);
 		}
 
@@ -100,7 +100,7 @@ namespace VCTicTacToeDaemon
 
 		private void PostErrorHandler(string text)
 		{
-			raise_DiagnosticMsgEvent(this, new GameDaemonMsgEventArgs(text + "\n"));
+			RaiseDiagnosticMsgEvent(this, new GameDaemonMsgEventArgs(text + "\n"));
 		}
 	}
 }

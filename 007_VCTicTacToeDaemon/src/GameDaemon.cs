@@ -64,14 +64,14 @@ namespace VCTicTacToeDaemon
 		{
 			// Observers are told before the library sends the message, so they see it even if
 			// delivery fails.
-			raise_MsgOutOfDaemonEvent(this, new GameDaemonMsgEventArgs(groupId, playerNumber, msg));
+			RaiseMsgOutOfDaemonEvent(this, new GameDaemonMsgEventArgs(groupId, playerNumber, msg));
 			m_myTgD.MsgToPlayer(groupId, playerNumber, msg);
 		}
 		public void MsgToGroupHandler(Guid groupId, Hashtable msg)
 		{
 			// A player number of -1 in the event args marks a message sent to the whole group
 			// rather than to one player.
-			raise_MsgOutOfDaemonEvent(this, new GameDaemonMsgEventArgs(groupId, -1, msg));
+			RaiseMsgOutOfDaemonEvent(this, new GameDaemonMsgEventArgs(groupId, -1, msg));
 			m_myTgD.MsgToGroup(groupId, msg);
 		}
 		public virtual void EndGame(Guid groupId)
@@ -81,7 +81,7 @@ namespace VCTicTacToeDaemon
 		}
 		public void PlayerLeftHandler(Guid groupId, Guid playerGuid)
 		{
-			raise_PlayerLeftEvent(this, new GameDaemonEventArgs(groupId, playerGuid));
+			RaisePlayerLeftEvent(this, new GameDaemonEventArgs(groupId, playerGuid));
 		}
 		
 		/// <summary>
@@ -102,7 +102,7 @@ namespace VCTicTacToeDaemon
 		/// up all other raisers on this instance.
 		/// </summary>
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_PlayerLeftEvent(Object sender, GameDaemonEventArgs e)
+		protected void RaisePlayerLeftEvent(Object sender, GameDaemonEventArgs e)
 		{
 			if (PlayerLeftEvent != null)
 				PlayerLeftEvent(sender,e);
@@ -111,7 +111,7 @@ namespace VCTicTacToeDaemon
 		public virtual event IGameDaemon.PlayerJoinedEventEventHandler PlayerJoinedEvent;	
 
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_PlayerJoinedEvent(Object sender, GameDaemonEventArgs e)
+		protected void RaisePlayerJoinedEvent(Object sender, GameDaemonEventArgs e)
 		{
 			if (PlayerJoinedEvent != null)
 				PlayerJoinedEvent(sender,e);
@@ -120,7 +120,7 @@ namespace VCTicTacToeDaemon
 		public virtual event IGameDaemon.MsgIntoDaemonEventEventHandler MsgIntoDaemonEvent;	
 
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_MsgIntoDaemonEvent(Object sender, GameDaemonMsgEventArgs e)
+		protected void RaiseMsgIntoDaemonEvent(Object sender, GameDaemonMsgEventArgs e)
 		{
 			if (MsgIntoDaemonEvent != null)
 				MsgIntoDaemonEvent(sender,e);
@@ -129,7 +129,7 @@ namespace VCTicTacToeDaemon
 		public virtual event IGameDaemon.MsgOutOfDaemonEventEventHandler MsgOutOfDaemonEvent;	
 
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_MsgOutOfDaemonEvent(Object sender, GameDaemonMsgEventArgs e)
+		protected void RaiseMsgOutOfDaemonEvent(Object sender, GameDaemonMsgEventArgs e)
 		{
 			if (MsgOutOfDaemonEvent != null)
 				MsgOutOfDaemonEvent(sender,e);
@@ -138,7 +138,7 @@ namespace VCTicTacToeDaemon
 		public virtual event IGameDaemon.DiagnosticMsgEventEventHandler DiagnosticMsgEvent;	
 
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_DiagnosticMsgEvent(Object sender, GameDaemonMsgEventArgs e)
+		protected void RaiseDiagnosticMsgEvent(Object sender, GameDaemonMsgEventArgs e)
 		{
 			if (DiagnosticMsgEvent != null)
 				DiagnosticMsgEvent(sender,e);
@@ -147,7 +147,7 @@ namespace VCTicTacToeDaemon
 		public virtual event IGameDaemon.GameStartedEventEventHandler GameStartedEvent;	
 
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_GameStartedEvent(Object sender, GameDaemonEventArgs e)
+		protected void RaiseGameStartedEvent(Object sender, GameDaemonEventArgs e)
 		{
 			if (GameStartedEvent != null)
 				GameStartedEvent(sender,e);
@@ -156,7 +156,7 @@ namespace VCTicTacToeDaemon
 		public virtual event IGameDaemon.GameEndedEventEventHandler GameEndedEvent;	
 
 		[MethodImpl(MethodImplOptions.Synchronized)]
-		protected void raise_GameEndedEvent(Object sender, GameDaemonEventArgs e)
+		protected void RaiseGameEndedEvent(Object sender, GameDaemonEventArgs e)
 		{
 			if (GameEndedEvent != null)
 				GameEndedEvent(sender,e);
