@@ -90,6 +90,14 @@ Public Class NodeForm
     ''' </summary>
     Private Sub InformUser(ByVal o As Object, ByVal e As StatusMsgEventArgs)
 
+        ' The server raises status on its own threads, and controls must be written on the form's
+        ' thread. BeginInvoke passes the call there without waiting, so a server thread never
+        ' blocks on the form's thread while that is inside Startup or Shutdown.
+        If InvokeRequired Then
+            BeginInvoke(New INodeServer.StatusMsgEventEventHandler(AddressOf InformUser), New Object() {o, e})
+            Exit Sub
+        End If
+
         ' Provides a tranparent wrapper to the StatusMsgEvent. You could just as easily set the event to point at a
         ' sub similar to Base.ErrorManagement.TGDisplayError() if you didn't want to handle it any differently.
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentUICulture

@@ -37,6 +37,32 @@ Public Class NodeFormTests
         Assert.DoesNotContain("GameQ", Form.TextBoxActions.Text)
     End Sub
 
+    <Fact>
+    Public Sub StatusFromAServerThreadReachesTheShownFormOnItsOwnThread()
+        Dim raised As Exception = Nothing
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            Form.Show()
+            Dim server As New Threading.Thread(
+                Sub()
+                    Try
+                        Inform("JOIN: bob")
+                        Inform("MISC: from the server")
+                    Catch exc As Exception
+                        raised = exc
+                    End Try
+                End Sub)
+            server.Start()
+            server.Join()
+            Application.DoEvents()
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = False
+        End Try
+        Assert.Null(raised)
+        Assert.Equal(New Object() {"bob"}, Form.ListUsers.Items.Cast(Of Object)().ToArray())
+        Assert.Contains(" from the server", Form.TextBoxActions.Text)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Form.Dispose()
     End Sub
